@@ -29,7 +29,7 @@ Public Class Cls_Lisans
             Dim newStr As String = New String(valueAsChars)
             Cls_Mikro.mitatec_api_adres = "http://" & newStr & ":1176/"
         Catch ex As Exception
-            Cls_Mikro.mitatec_api_adres = "http://203.0.113.10:1176/"
+            Cls_Mikro.mitatec_api_adres = Cls_Mikro.param_mitatecapiadres
         End Try
     End Sub
 
@@ -240,7 +240,7 @@ Public Class Cls_Lisans
             Dim newStr As String = New String(valueAsChars)
             Cls_Mikro.mitatec_api_adres = "http://" & newStr & ":1176/"
         Catch ex As Exception
-            Cls_Mikro.mitatec_api_adres = "http://203.0.113.10:1176/"
+            Cls_Mikro.mitatec_api_adres = Cls_Mikro.param_mitatecapiadres
         End Try
         sifre = Cls_Mikro.param_tckimlikno
         If System.IO.File.Exists(Cls_Mikro.sifredosyaadi) Then
