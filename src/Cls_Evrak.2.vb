@@ -143,10 +143,10 @@ Partial Public Class Cls_Evrak
 
         ' A path starting with "\\" is copied as a file to the share, falling back to a shell copy
         ' if that throws. A path starting with "com", "Com" or "COM" sends nothing. Any other
-        ' value gets the filled text through YaziciyaGonder.
+        ' value gets etikt.prn through YaziciyaGonder.
         If Mid(Cls_Mikro.param_etiketyazici, 1, 2) = "\\" Then
             Try
-                File.Copy(Cls_Mikro.path + "\etikt.prn", Cls_Mikro.param_etiketyazici & "\.", True)
+                File.Copy(Cls_Mikro.path + "\etikt.prn", Cls_Mikro.param_etiketyazici & "\etikt.PRN", True)
 
             Catch ex As Exception
                 Try
@@ -157,7 +157,7 @@ Partial Public Class Cls_Evrak
             End Try
         ElseIf Mid(Cls_Mikro.param_etiketyazici, 1, 3) = "com" Or Mid(Cls_Mikro.param_etiketyazici, 1, 3) = "Com" Or Mid(Cls_Mikro.param_etiketyazici, 1, 3) = "COM" Then
         Else
-            YaziciyaGonder(Cls_Mikro.param_etiketyazici, satir)
+            YaziciyaGonder(Cls_Mikro.param_etiketyazici, Cls_Mikro.path & "\etikt.prn")
         End If
 
 

@@ -4,19 +4,13 @@ Partial Public Class Cls_Evrak
 
     ''' <summary>
     ''' Send a print job to the printer named by yazici. A name starting with "\\" is a share, a
-    ''' name starting with COM, LPT or BSP is a local port, and anything else is a network host. In
-    ''' the share branch whatToSend is the label text itself; in the port and network branches it is
-    ''' opened as a file path.
+    ''' name starting with COM, LPT or BSP is a local port, and anything else is a network host.
+    ''' whatToSend is the path of the file to print.
     ''' </summary>
     Public Shared Sub YaziciyaGonder(ByVal yazici As String, ByVal whatToSend As String)
         whatToSend = turkcekarakterecevir(whatToSend)
         If Left(yazici, 2) = "\\" Then
-            ' The share branch writes the text to print.txt under Cls_Mikro.path, then copies that
-            ' file to the share as etikt.PRN.
-            Dim sw As New StreamWriter(Cls_Mikro.path & "\print.txt")
-            sw.Write(whatToSend)
-            sw.Close()
-            whatToSend = Cls_Mikro.path & "\print.txt"
+            ' The share branch copies the file to the share as etikt.PRN.
             ' Both copies sit in one Try. If File.Copy throws, for example because etikt.PRN
             ' already exists on the share, the shell copy does not run and the error is dropped
             ' without a message.

@@ -106,10 +106,11 @@ Partial Public Class Cls_Evrak
         yaz_ = Replace(yaz_, "Ç", "C")
         yaz_ = Replace(yaz_, "Ö", "O")
 
-        ekle = New FileStream("sevk.prn", FileMode.Create)
+        ekle = New FileStream(Cls_Mikro.path + "\sevk.prn", FileMode.Create)
         Dim yaz1 As StreamWriter
 
         yaz1 = New StreamWriter(ekle)
+        yaz1.Write(yaz_)
         yaz1.Flush()
         yaz1.Close()
         Read.Close()
@@ -117,9 +118,9 @@ Partial Public Class Cls_Evrak
         ' Only "HEDEF" or "KAYNAK", after trimming, sends the slip. Any other value prints
         ' nothing.
         If Trim(Cls_Mikro.param_evrakciktisi) = "HEDEF" Then
-            YaziciyaGonder(Cls_Mikro.subeyazici, yaz_)
+            YaziciyaGonder(Cls_Mikro.subeyazici, Cls_Mikro.path + "\sevk.prn")
         ElseIf Trim(Cls_Mikro.param_evrakciktisi) = "KAYNAK" Then
-            YaziciyaGonder(Cls_Mikro.param_evrakyazici1, yaz_)
+            YaziciyaGonder(Cls_Mikro.param_evrakyazici1, Cls_Mikro.path + "\sevk.prn")
         End If
         Read = Nothing
         yaz1 = Nothing

@@ -77,6 +77,11 @@ Public Module Yardimci
         Return If(File.Exists(dosya), File.ReadAllBytes(dosya), New Byte() {})
     End Function
 
+    ' The default instance of the main window, the one the jobs read.
+    Public Function Menum() As Frm_Menum
+        Return Global.pda.My.MyProject.Forms.Frm_Menum
+    End Function
+
     Public Function DosyaSatirlari(ByVal dosya As String) As String()
         Return File.ReadAllLines(dosya, Text.Encoding.Default)
     End Function
