@@ -2,6 +2,9 @@
 Public Module Yardimci
     Public ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
     Public SunucuDb As String
+    Public SunucuKlasoru As String
+    ' What the vendor server stand-in printed: one line per request.
+    Public ReadOnly Istekler As New List(Of String)
     Private sunucular As New List(Of Process)
 
     ''' <summary>
@@ -37,12 +40,12 @@ Public Module Yardimci
     Public Function Online() As String
         Dim klasor As String = Kur()
         If SunucuDb Is Nothing Then
-            Dim durum As String = IO.Path.Combine(IO.Path.GetTempPath(), "pdatest", "sunucu" & Process.GetCurrentProcess().Id)
-            Directory.CreateDirectory(durum)
-            SunucuDb = IO.Path.Combine(durum, "sunucu.db")
+            SunucuKlasoru = IO.Path.Combine(IO.Path.GetTempPath(), "pdatest", "sunucu" & Process.GetCurrentProcess().Id)
+            Directory.CreateDirectory(SunucuKlasoru)
+            SunucuDb = IO.Path.Combine(SunucuKlasoru, "sunucu.db")
             Baslat("SqlSunucu.exe", "14331 " & SunucuDb)
-            Baslat("MitatecSunucu.exe", "11761 " & durum)
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() sunucular.ForEach(Sub(p) p.Kill())
+            Baslat("MitatecSunucu.exe", "11761 " & SunucuKlasoru)
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() sunucular.ForEach(Sub(p) p.Kill())
             Threading.Thread.Sleep(1500)
         End If
         Calistir(SunucuDb, "DELETE FROM STOKLAR; DELETE FROM STOK_HAREKETLERI; DELETE FROM CARI_HESAPLAR; DELETE FROM CARI_HESAP_HAREKETLERI; DELETE FROM STOK_FIYAT_DEGISIKLIKLERI;")
@@ -59,6 +62,7 @@ Public Module Yardimci
         bilgi.UseShellExecute = False
         bilgi.RedirectStandardOutput = True
         Dim p As Process = Process.Start(bilgi)
+        AddHandler p.OutputDataReceived, Sub(o, e) If e.Data IsNot Nothing Then SyncLock Istekler : Istekler.Add(e.Data) : End SyncLock
         p.BeginOutputReadLine()
         sunucular.Add(p)
     End Sub
