@@ -1,7 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
-Imports System.Data.SqlServerCe
-
 Public Module Cls_Mikro
     Public path As String = ""
     Public baglanti As SqlConnection

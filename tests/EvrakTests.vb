@@ -75,7 +75,7 @@ Public Class EvrakTests
         Cls_Mikro.girilenstokkodu = "86912345"
         Using c As New Cevaplayici("2")
             yazici("URUN")
-            Assert.Equal(1, c.Mesajlar.Count + 1)
+            Assert.Equal(1, c.Sorular)
         End Using
         Dim urun = DosyaSatirlari(klasor & "/urun.prn")
         If urunSatiri IsNot Nothing Then Assert.Equal(2, urun.Count(Function(s) s = urunSatiri))
@@ -83,8 +83,11 @@ Public Class EvrakTests
         Assert.Contains(rafSatiri, DosyaSatirlari(klasor & "/raf.prn"))
         File.WriteAllText(klasor & "/urun.prn", "ELLE")
         File.WriteAllText(klasor & "/raf.prn", "ELLE")
-        yazici("URUN")
-        yazici("RAF")
+        Using c As New Cevaplayici("2")
+            yazici("URUN")
+            yazici("RAF")
+            Assert.Equal(0, c.Sorular)
+        End Using
         Assert.Equal("ELLE", File.ReadAllText(klasor & "/urun.prn"))
         Assert.Equal("ELLE", File.ReadAllText(klasor & "/raf.prn"))
     End Sub

@@ -97,6 +97,7 @@ End Module
 Public Class Cevaplayici
     Implements IDisposable
     Public ReadOnly Mesajlar As New List(Of String)
+    Public Sorular As Integer
     Private ReadOnly zamanlayici As New Timer()
 
     Public Sub New(Optional ByVal girdi As String = "1", Optional ByVal hayir As Boolean = False)
@@ -108,6 +109,7 @@ Public Class Cevaplayici
                     If metin IsNot Nothing Then Mesajlar.Add(metin.GetValue(f))
                     For Each kutu In f.Controls.OfType(Of TextBox)()
                         kutu.Text = girdi
+                        Sorular += 1
                     Next
                     Dim no = f.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "No")
                     If hayir AndAlso no IsNot Nothing Then
