@@ -24,6 +24,14 @@ Public Class LisansTests
     End Sub
 
     <Fact>
+    Public Sub SunucuAdresiAyardanGelir()
+        Cls_Mikro.param_mitatecapiadres = "http://127.0.0.1:11761/"
+        Cls_Mikro.mitatec_api_adres = ""
+        Cls_Lisans.Api_Lisans_IP_Kontrol()
+        Assert.Equal("http://127.0.0.1:11761/", Cls_Mikro.mitatec_api_adres)
+    End Sub
+
+    <Fact>
     Public Sub VersiyonKontroluVeGuncelleme()
         Dim klasor = Online()
         Cls_Mikro.param_cihazno = "7"
