@@ -15,9 +15,10 @@ Partial Public Class Cls_Evrak
         End If
 
         ' FileMode.Open throws if the template file does not exist.
-        Dim fs As New System.IO.FileStream(Cls_Mikro.path & "\" & etiket & ".prn", System.IO.FileMode.Open)
+        Dim fs As New System.IO.FileStream(Cls_Mikro.path & "\" & etiket & ".prn", System.IO.FileMode.Open, System.IO.FileAccess.Read)
         Dim r As New System.IO.StreamReader(fs, System.Text.Encoding.Default)
         satir = r.ReadToEnd()
+        r.Close()
         etiketstokadi = Cls_Mikro.stokadi
         If Cls_Mikro.param_kisaisimgoster = "E" Then etiketstokadi = Cls_Mikro.kisaisim
         ' Only the uppercase Turkish letters are mapped to ASCII. Lowercase forms such as "ş" stay
@@ -36,17 +37,17 @@ Partial Public Class Cls_Evrak
             If Len(Cls_Mikro.girilenstokkodu) = 8 Then
                 ' The name is split into two lines of 30 characters: a 45-character name gives 30
                 ' and 15, and anything past 60 is dropped.
+                satir = Replace(satir, "E30", "E80")
                 satir = Replace(satir, "@STOKADI1@", Mid(etiketstokadi, 1, 30))
                 satir = Replace(satir, "@STOKADI2@", Mid(etiketstokadi, 31, 30))
                 satir = Replace(satir, "@FIYAT@", Cls_Mikro.girilensatisfiyati)
                 satir = Replace(satir, "@SIRKETADI@", Cls_Mikro.param_sirketadi)
                 satir = Replace(satir, "@BARKOD@", Mid(Cls_Mikro.girilenstokkodu, 1, 7))
-                satir = Replace(satir, "E30", "E80")
                 satir = Replace(satir, "@TARIH@", Mid(Cls_Mikro.stokfiyatdegisikliktarihial(Cls_Mikro.girilenstokkodu), 1, 12))
                 satir = Replace(satir, "@MENSEI@", Mid(mensei, 1, 20))
-                ' "#.##" drops trailing zeros, so 5.5 prints as "5.5" here but as "5.50" under
+                ' "0.##" drops trailing zeros, so 5.5 prints as "5.5" here but as "5.50" under
                 ' YENI.
-                satir = Replace(satir, "@BIRIMFIYAT@", Format(birimfiyati, "#.##"))
+                satir = Replace(satir, "@BIRIMFIYAT@", Format(birimfiyati, "0.##"))
             Else
                 satir = Replace(satir, "@STOKADI1@", Mid(etiketstokadi, 1, 30))
                 satir = Replace(satir, "@STOKADI2@", Mid(etiketstokadi, 31, 30))
@@ -55,13 +56,13 @@ Partial Public Class Cls_Evrak
                 satir = Replace(satir, "@BARKOD@", Mid(Cls_Mikro.girilenstokkodu, 1, 12))
                 satir = Replace(satir, "@TARIH@", Mid(Cls_Mikro.stokfiyatdegisikliktarihial(Cls_Mikro.girilenstokkodu), 1, 12))
                 satir = Replace(satir, "@MENSEI@", Mid(mensei, 1, 20))
-                satir = Replace(satir, "@BIRIMFIYAT@", Format(birimfiyati, "#.##"))
+                satir = Replace(satir, "@BIRIMFIYAT@", Format(birimfiyati, "0.##"))
             End If
 
         ElseIf Cls_Mikro.param_etikettipi = "6N" Then
             If Len(Cls_Mikro.girilenstokkodu) = 8 Then
                 ' 6N fills no @MENSEI@ or @BIRIMFIYAT@.
-                satir = Replace(Replace(Replace(Replace(Replace(Replace(Replace(satir, "@STOKADI1@", Mid(etiketstokadi, 1, 30)), "@STOKADI2@", Mid(etiketstokadi, 31, 30)), "@FIYAT@", Cls_Mikro.girilensatisfiyati), "@SIRKETADI@", Cls_Mikro.param_sirketadi), "@BARKOD@", Mid(Cls_Mikro.girilenstokkodu, 1, 7)), "E30", "E80"), "@TARIH@", Mid(Cls_Mikro.stokfiyatdegisikliktarihial(Cls_Mikro.girilenstokkodu), 1, 12))
+                satir = Replace(Replace(Replace(Replace(Replace(Replace(Replace(satir, "E30", "E80"), "@STOKADI1@", Mid(etiketstokadi, 1, 30)), "@STOKADI2@", Mid(etiketstokadi, 31, 30)), "@FIYAT@", Cls_Mikro.girilensatisfiyati), "@SIRKETADI@", Cls_Mikro.param_sirketadi), "@BARKOD@", Mid(Cls_Mikro.girilenstokkodu, 1, 7)), "@TARIH@", Mid(Cls_Mikro.stokfiyatdegisikliktarihial(Cls_Mikro.girilenstokkodu), 1, 12))
             Else
                 satir = Replace(Replace(Replace(Replace(Replace(Replace(satir, "@STOKADI1@", Mid(etiketstokadi, 1, 30)), "@STOKADI2@", Mid(etiketstokadi, 31, 30)), "@FIYAT@", Cls_Mikro.girilensatisfiyati), "@SIRKETADI@", Cls_Mikro.param_sirketadi), "@BARKOD@", Mid(Cls_Mikro.girilenstokkodu, 1, 12)), "@TARIH@", Mid(Cls_Mikro.stokfiyatdegisikliktarihial(Cls_Mikro.girilenstokkodu), 1, 12))
             End If
@@ -99,15 +100,14 @@ Partial Public Class Cls_Evrak
                 etiketfiyatisonuc = Cls_Mikro.girilensatisfiyati
             End If
             If Len(Cls_Mikro.girilenstokkodu) = 8 Then
+                ' This runs before the name, price, company and barcode are inserted, so only the
+                ' template's "E30" becomes "E80".
+                satir = Replace(satir, "E30", "E80")
                 satir = Replace(satir, "@STOKADI1@", Mid(etiketstokadi, 1, 30))
                 satir = Replace(satir, "@STOKADI2@", Mid(etiketstokadi, 31, 30))
                 satir = Replace(satir, "@FIYAT@", etiketfiyatisonuc)
                 satir = Replace(satir, "@SIRKETADI@", Cls_Mikro.param_sirketadi)
                 satir = Replace(satir, "@BARKOD@", Mid(Cls_Mikro.girilenstokkodu, 1, 7))
-                ' Because this runs after the name, price, company and barcode are inserted, an
-                ' "E30" inside those values is rewritten to "E80" too, not only in the template
-                ' text.
-                satir = Replace(satir, "E30", "E80")
                 satir = Replace(satir, "@TARIH@", Mid(Cls_Mikro.stokfiyatdegisikliktarihial(Cls_Mikro.girilenstokkodu), 1, 12))
                 satir = Replace(satir, "@MENSEI@", Mid(mensei, 1, 20))
                 satir = Replace(satir, "@BIRIMFIYAT@", Format(birimfiyati, "0.00"))
@@ -122,9 +122,9 @@ Partial Public Class Cls_Evrak
                 satir = Replace(satir, "@BIRIMFIYAT@", Format(birimfiyati, "0.00"))
             End If
         Else
-            ' Execution continues after this message, so the template is still written and sent
-            ' with its placeholders unfilled.
+            ' Nothing is written or sent for a type no branch knows.
             Cls_Mikro.mesajhata(Cls_Mikro.param_etikettipi + " Etiket Dizaynı Tanımlı Değil.")
+            Exit Sub
         End If
 
         ' FileMode.Create replaces the previous label file on every print.
@@ -137,22 +137,22 @@ Partial Public Class Cls_Evrak
 
         w.Flush()
         w.Close()
-        r.Close()
 
 
 
-        ' A path starting with "\\" is copied as a file to the share, falling back to a shell copy
-        ' if that throws. A path starting with "com", "Com" or "COM" sends nothing. Any other
-        ' value gets etikt.prn through YaziciyaGonder.
+        ' A path starting with "\\" is copied as a file to the share, falling back to the system's
+        ' cmd copy if that throws, and to \windows\cmd.exe if that cannot start. A path starting
+        ' with "com", "Com" or "COM" sends nothing. Any other value gets etikt.prn through
+        ' YaziciyaGonder.
         If Mid(Cls_Mikro.param_etiketyazici, 1, 2) = "\\" Then
             Try
                 File.Copy(Cls_Mikro.path + "\etikt.prn", Cls_Mikro.param_etiketyazici & "\etikt.PRN", True)
 
             Catch ex As Exception
                 Try
-                    Shell("windows\cmd.exe /c copy " & Cls_Mikro.path & "\etikt.prn " & Cls_Mikro.param_etiketyazici & "\etikt.PRN", AppWinStyle.MinimizedFocus)
+                    Shell(Environ("ComSpec") & " /c copy """ & Cls_Mikro.path & "\etikt.prn"" """ & Cls_Mikro.param_etiketyazici & "\etikt.PRN""", AppWinStyle.MinimizedFocus)
                 Catch ex2 As Exception
-                    Shell("windows\cmd.exe /c copy \" & Cls_Mikro.path & "\etikt.prn " & Cls_Mikro.param_etiketyazici & "\etikt.PRN", AppWinStyle.MinimizedFocus)
+                    Shell("\windows\cmd.exe /c copy """ & Cls_Mikro.path & "\etikt.prn"" """ & Cls_Mikro.param_etiketyazici & "\etikt.PRN""", AppWinStyle.MinimizedFocus)
                 End Try
             End Try
         ElseIf Mid(Cls_Mikro.param_etiketyazici, 1, 3) = "com" Or Mid(Cls_Mikro.param_etiketyazici, 1, 3) = "Com" Or Mid(Cls_Mikro.param_etiketyazici, 1, 3) = "COM" Then

@@ -10,20 +10,21 @@ Partial Public Class Cls_Evrak
     Public Shared Sub YaziciyaGonder(ByVal yazici As String, ByVal whatToSend As String)
         whatToSend = turkcekarakterecevir(whatToSend)
         If Left(yazici, 2) = "\\" Then
-            ' The share branch copies the file to the share as etikt.PRN.
-            ' Both copies sit in one Try. If File.Copy throws, for example because etikt.PRN
-            ' already exists on the share, the shell copy does not run and the error is dropped
-            ' without a message.
+            ' The share branch copies the file to the share as etikt.PRN, replacing the one there.
+            ' If File.Copy throws, the system's cmd copy is tried, and its failure is reported.
             Try
-                File.Copy(whatToSend, yazici & "\etikt.PRN")
-                Shell("windows\cmd.exe /c copy """ & whatToSend & """ """ & yazici & "\etikt.PRN""", AppWinStyle.MinimizedFocus)
+                File.Copy(whatToSend, yazici & "\etikt.PRN", True)
             Catch ex As Exception
-
+                Try
+                    Shell(Environ("ComSpec") & " /c copy """ & whatToSend & """ """ & yazici & "\etikt.PRN""", AppWinStyle.MinimizedFocus)
+                Catch ex1 As Exception
+                    Cls_Mikro.mesajhata(yazici & vbCr & ex1.Message & vbCr & Err.Description)
+                End Try
             End Try
 
         ElseIf Left(yazici, 3) = "COM" Or Left(yazici, 3) = "LPT" Or Left(yazici, 3) = "BSP" Then
-            ' The ":" suffix gives the device form of the port name, e.g. "COM1" becomes "COM1:".
-            Dim portphy As String = yazici & ":"
+            ' SerialPort takes the plain port name, e.g. "COM1".
+            Dim portphy As String = yazici
             Dim templine As String = ""
             Dim myPort As System.IO.Ports.SerialPort
             Try
@@ -44,6 +45,7 @@ Partial Public Class Cls_Evrak
                 Catch ex As Exception
                     Cls_Mikro.mesajhata(yazici & vbCr & ex.Message & vbCr & Err.Description)
                 Finally
+                    If sr IsNot Nothing Then sr.Close()
                     sr = Nothing
                     ' Open may have failed before the port opened, so Close is called only when
                     ' the port reports it is open.
@@ -108,13 +110,14 @@ Partial Public Class Cls_Evrak
                 SR.Close()
             Else
                 Dim SW As StreamWriter
-                SW = New StreamWriter(Cls_Mikro.path & "\urun.prn")
                 Dim i As Integer
                 Dim c As Integer
                 c = 1
-                ' InputBox returns a string that is converted to Integer. Cancel or non-numeric
-                ' input throws, and 0 or a negative number writes an empty template.
-                c = InputBox("Basılacak Etiket Sayısı", "MITATEC GRUP", 1, 200, 200)
+                ' Cancel, non-numeric input, 0 or a negative number give no count: no template is
+                ' made, and the next call asks again.
+                c = Val(InputBox("Basılacak Etiket Sayısı", "MITATEC GRUP", 1, 200, 200))
+                If c < 1 Then Exit Sub
+                SW = New StreamWriter(Cls_Mikro.path & "\urun.prn")
                 ' Each pass writes one complete job, from N to P1, so the template prints c
                 ' labels.
                 For i = 1 To c
@@ -214,11 +217,12 @@ Partial Public Class Cls_Evrak
                 SR.Close()
             Else
                 Dim SW As StreamWriter
-                SW = New StreamWriter(Cls_Mikro.path & "\urun.prn")
                 Dim i As Integer
                 Dim c As Integer
                 c = 1
-                c = InputBox("Basılacak Etiket Sayısı", "MITATEC GRUP", 1, 200, 200)
+                c = Val(InputBox("Basılacak Etiket Sayısı", "MITATEC GRUP", 1, 200, 200))
+                If c < 1 Then Exit Sub
+                SW = New StreamWriter(Cls_Mikro.path & "\urun.prn")
                 For i = 1 To c
                     SW.WriteLine("N")
                     SW.WriteLine("Q300,01+0")
@@ -349,14 +353,15 @@ Partial Public Class Cls_Evrak
         SW.WriteLine("A800,300,2,2,2,2,N,""ALICI : """)
         SW.WriteLine("A800,200,2,2,2,2,N,""" & Cls_Mikro.guvenasacariisim & """")
         ' The address is split into two 30-character lines. A 45-character address gives
-        ' characters 1 to 30 and 31 to 45, and anything after character 60 is not printed.
+        ' characters 1 to 30 and 31 to 45, and anything after character 60 is not printed. The
+        ' district and city go on the line below.
         SW.WriteLine("A800,150,2,2,2,2,N,""" & Mid(Cls_Mikro.guvenasacariadres, 1, 30) & """")
         Try
             SW.WriteLine("A800,100,2,2,2,2,N,""" & Mid(Cls_Mikro.guvenasacariadres, 31, 30) & """")
         Catch ex As Exception
         End Try
         Try
-            SW.WriteLine("A800,100,2,2,2,2,N,""" & Mid(Cls_Mikro.guvenasacariilceil, 1, 30) & """")
+            SW.WriteLine("A800,50,2,2,2,2,N,""" & Mid(Cls_Mikro.guvenasacariilceil, 1, 30) & """")
         Catch ex As Exception
         End Try
         SW.WriteLine("FE")
@@ -384,11 +389,12 @@ Partial Public Class Cls_Evrak
                 SR.Close()
             Else
                 Dim SW As StreamWriter
-                SW = New StreamWriter(Cls_Mikro.path & "\urun.prn")
                 Dim i As Integer
                 Dim c As Integer
                 c = 1
-                c = InputBox("Basılacak Etiket Sayısı", "MITATEC GRUP", 1, 200, 200)
+                c = Val(InputBox("Basılacak Etiket Sayısı", "MITATEC GRUP", 1, 200, 200))
+                If c < 1 Then Exit Sub
+                SW = New StreamWriter(Cls_Mikro.path & "\urun.prn")
                 For i = 1 To c
                 Next i
                 SW.Close()

@@ -11,11 +11,12 @@ Partial Public Class Cls_Evrak
                 satir = sw.ReadLine()
                 sw.Close()
             Else
-                Dim sw As New StreamWriter(Cls_Mikro.path + "\urun.prn")
                 Dim donguadet As Integer
 
                 donguadet = 1
-                donguadet = InputBox("Basılacak Etiket Sayısı", "MITATEC GRUP", 1, 200, 200)
+                donguadet = Val(InputBox("Basılacak Etiket Sayısı", "MITATEC GRUP", 1, 200, 200))
+                If donguadet < 1 Then Exit Sub
+                Dim sw As New StreamWriter(Cls_Mikro.path + "\urun.prn")
                 Dim pf As Integer
                 For pf = 1 To donguadet
                 Next
@@ -57,9 +58,9 @@ Partial Public Class Cls_Evrak
         Dim kodsirasu As Object
 
         Dim vergipntr As Integer
-        Dim evraksql As String = "SELECT STOK_HAREKETLERI.sth_satirno + 1 AS sira, STOKLAR.sto_birim1_ad as birim,STOKLAR.sto_isim AS isim, STOK_HAREKETLERI.sth_miktar AS miktar, STOK_HAREKETLERI.sth_tutar / STOK_HAREKETLERI.sth_miktar AS fiyat, STOK_HAREKETLERI.sth_tutar AS tutar," & _
+        Dim evraksql As String = "SELECT STOK_HAREKETLERI.sth_satirno + 1 AS sira, STOKLAR.sto_birim1_ad as birim,STOKLAR.sto_isim AS isim, STOK_HAREKETLERI.sth_miktar AS miktar, COALESCE(STOK_HAREKETLERI.sth_tutar / NULLIF(STOK_HAREKETLERI.sth_miktar, 0), 0) AS fiyat, STOK_HAREKETLERI.sth_tutar AS tutar," & _
         "STOK_HAREKETLERI.sth_vergi_pntr AS vergipntr, STOK_HAREKETLERI.sth_vergi AS vergi FROM STOKLAR RIGHT OUTER JOIN STOK_HAREKETLERI ON STOKLAR.sto_kod = STOK_HAREKETLERI.sth_stok_kod GROUP BY STOKLAR.sto_isim, STOK_HAREKETLERI.sth_evrakno_sira, STOK_HAREKETLERI.sth_evrakno_seri, " & _
-        "STOK_HAREKETLERI.sth_stok_kod, STOK_HAREKETLERI.sth_tutar, STOK_HAREKETLERI.sth_miktar, STOK_HAREKETLERI.sth_satirno,STOK_HAREKETLERI.sth_vergi_pntr, STOK_HAREKETLERI.sth_vergi, STOK_HAREKETLERI.sth_satirno + 1, STOK_HAREKETLERI.sth_tutar / STOK_HAREKETLERI.sth_miktar,STOKLAR.sto_birim1_ad HAVING      " & _
+        "STOK_HAREKETLERI.sth_stok_kod, STOK_HAREKETLERI.sth_tutar, STOK_HAREKETLERI.sth_miktar, STOK_HAREKETLERI.sth_satirno,STOK_HAREKETLERI.sth_vergi_pntr, STOK_HAREKETLERI.sth_vergi, STOK_HAREKETLERI.sth_satirno + 1, STOK_HAREKETLERI.sth_tutar / NULLIF(STOK_HAREKETLERI.sth_miktar, 0),STOKLAR.sto_birim1_ad HAVING      " & _
         "( STOK_HAREKETLERI.sth_evrakno_seri = @seri) AND ( STOK_HAREKETLERI.sth_evrakno_sira = @sira) ORDER BY sira"
 
 
@@ -98,11 +99,11 @@ Partial Public Class Cls_Evrak
 
                 If Len(cari("cari_EMail")) > 60 Then
                     sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(0, 30))
-                    sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(31, 30))
+                    sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(30, 30))
                 Else
                     If Len(cari("cari_EMail")) > 30 Then
                         sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(0, 30))
-                        sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(31, Len(cari("cari_EMail")) - 31))
+                        sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(30, Len(cari("cari_EMail")) - 30))
                     Else
                         sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")))
                         sw.WriteLine("    ")
@@ -122,15 +123,16 @@ Partial Public Class Cls_Evrak
 
             End While
         End If
+        cari.Close()
 
         If evrak.RecordsAffected Then
             While evrak.Read
                 Dim pf1, pf2, pf3, pf4, pf5 As Integer
-                For pf1 = 0 To 30 - Len(turkcekarakterecevir(Mid(evrak("isim"), 1, 40)))
+                For pf1 = 0 To 30 - Len(turkcekarakterecevir(Mid(evrak("isim") & "", 1, 40)))
                 Next
                 For pf2 = 0 To 5 - Len(Format(evrak("miktar"), "0"))
                 Next
-                For pf3 = 0 To 4 - Len(evrak("birim"))
+                For pf3 = 0 To 4 - Len(evrak("birim") & "")
                 Next
                 For pf4 = 0 To 5 - Len(Format(evrak("fiyat"), "0.00"))
                 Next
@@ -153,19 +155,19 @@ Partial Public Class Cls_Evrak
                         Else
                             If evrak("vergipntr") = 3 Then
                                 toplamkdv10 = toplamkdv10 + evrak("vergi")
-                                vergipntr = 8
+                                vergipntr = 10
                             Else
                                 If evrak("vergipntr") = 4 Then
                                     toplamkdv20 = toplamkdv20 + evrak("vergi")
-                                    vergipntr = 18
+                                    vergipntr = 20
                                 End If
                             End If
                         End If
                     End If
                 End If
 
-                sw.WriteLine("" & turkcekarakterecevir(Mid(evrak("isim"), 1, 40)) & Space(pf1) & Format(evrak("miktar"), "0") & Space(pf2) & _
-                turkcekarakterecevir(Mid(evrak("birim"), 1, 4)) & Space(pf3) & Format(evrak("fiyat"), "0.00") & Space(pf4) & _
+                sw.WriteLine("" & turkcekarakterecevir(Mid(evrak("isim") & "", 1, 40)) & Space(pf1) & Format(evrak("miktar"), "0") & Space(pf2) & _
+                turkcekarakterecevir(Mid(evrak("birim") & "", 1, 4)) & Space(pf3) & Format(evrak("fiyat"), "0.00") & Space(pf4) & _
                 Mid(vergipntr, 1, 2) & Space(pf5) & Format(evrak("tutar"), "0.00"))
             End While
 
@@ -174,6 +176,7 @@ Partial Public Class Cls_Evrak
             sw.WriteLine("")
             sw.WriteLine("")
             sw.WriteLine("                                      ARA TOPLAM    :" & Format(topla, "0.00"))
+            sw.WriteLine("                                      KDV  %1       :" & Format(toplamkdv1, "0.00"))
             sw.WriteLine("                                      KDV  %10      :" & Format(toplamkdv10, "0.00"))
             sw.WriteLine("                                      KDV  %20      :" & Format(toplamkdv20, "0.00"))
             sw.WriteLine("                                      GENEL TOPLAM  :" & Format(genel, "0.00"))
@@ -212,6 +215,9 @@ Partial Public Class Cls_Evrak
         Exit Sub
 hata:
         Cls_Mikro.mesajhata(Err.Description)
+        If sw IsNot Nothing Then sw.Close()
+        If cari IsNot Nothing Then cari.Close()
+        If evrak IsNot Nothing Then evrak.Close()
         GC.Collect()
     End Sub
 

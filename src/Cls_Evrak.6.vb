@@ -59,7 +59,7 @@ Partial Public Class Cls_Evrak
                 Dim sayac As Integer = 0
                 ' The empty loop only sets the padding: its counter ends at end+1, or at 0 when
                 ' the end is negative, giving max(0, 40 - name length - Len(Miktar)).
-                For isimm_bosluk = sayac To 39 - Len(Mid(dr("isim"), 1, 30)) - Len(dr("Miktar"))
+                For isimm_bosluk = sayac To 39 - Len(Mid(dr("isim") & "", 1, 30)) - Len(dr("Miktar"))
                 Next
 
 
@@ -71,7 +71,7 @@ Partial Public Class Cls_Evrak
                 For sayac6 = sayac To 10 - Len(Format((dr("Fiyat")), "0.00"))
                 Next
 
-                sw.WriteLine(Mid(dr("isim"), 1, 30) & Space(isimm_bosluk) & dr("Miktar").ToString & Space(sayac6) & Format((dr("Fiyat")), "0.00"))
+                sw.WriteLine(Mid(dr("isim") & "", 1, 30) & Space(isimm_bosluk) & dr("Miktar").ToString & Space(sayac6) & Format((dr("Fiyat")), "0.00"))
                 esayac += 1
 
             Loop
@@ -178,7 +178,7 @@ Partial Public Class Cls_Evrak
 
                 Dim sayac As Integer = 0
                 ' Pads the name to 34 columns, so a 7-character name gets 27 spaces.
-                For isimm_bosluk = sayac To 33 - Len(Mid(dr("isim"), 1, 30))
+                For isimm_bosluk = sayac To 33 - Len(Mid(dr("isim") & "", 1, 30))
                 Next
 
 
@@ -190,7 +190,7 @@ Partial Public Class Cls_Evrak
                 For sayac6 = sayac To 15 - Len(dr("Miktar"))
                 Next
 
-                sw.WriteLine(Mid(dr("isim"), 1, 30) & Space(isimm_bosluk) & dr("Miktar").ToString & Space(sayac6) & Format((dr("Fiyat")), "0.00"))
+                sw.WriteLine(Mid(dr("isim") & "", 1, 30) & Space(isimm_bosluk) & dr("Miktar").ToString & Space(sayac6) & Format((dr("Fiyat")), "0.00"))
                 esayac += 1
 
             Loop
@@ -339,8 +339,8 @@ devam:
         dr.Close()
 
         aStreamWriter1.WriteLine("")
-        ' This runs only after all rows are read. Exactly 36 rows close the page and write the
-        ' header again, with the counter reset.
+        ' This runs only after all rows are read. Exactly 36 rows fill the page, which is closed
+        ' before the end of the list.
         If sto_sayac = 36 Then
             aStreamWriter1.WriteLine("")
             aStreamWriter1.WriteLine("")
@@ -351,7 +351,7 @@ devam:
             aStreamWriter1.WriteLine("")
             aStreamWriter1.WriteLine(ChrW(18) + ChrW(27) + "P")
             sto_sayac = 0
-            GoTo devam
+            GoTo sonstok
         End If
 
         ' Fills the page with one blank line per unused row. After 10 rows it writes 27 lines (10
@@ -371,6 +371,8 @@ sonstok:
         Exit Sub
 L1:
         mesajhata(Err.Description)
+        If aStreamWriter1 IsNot Nothing Then aStreamWriter1.Close()
+        If dr IsNot Nothing Then dr.Close()
         GC.Collect()
     End Sub
 

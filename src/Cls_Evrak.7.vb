@@ -9,8 +9,9 @@ Partial Public Class Cls_Evrak
         Dim ekle As System.IO.FileStream
         Dim Dosyaoku As SqlDataReader
 
-        ' The LEFT OUTER JOIN keeps movement lines even when their stock code has no STOKLAR row.
-        ' Lines are numbered from 1 and sorted by that number.
+        ' The LEFT OUTER JOIN keeps movement lines even when their stock code has no STOKLAR row;
+        ' such a line prints with no name or code. Lines are numbered from 1 and sorted by that
+        ' number.
         Dim sqlString1 As String = "SELECT STOKLAR.sto_kod AS kod, STOKLAR.sto_isim AS isim, STOK_HAREKETLERI.sth_miktar AS miktar, STOKLAR.sto_birim1_ad AS birim, " _
                                     + " STOK_HAREKETLERI.sth_satirno+1 as sira, STOK_HAREKETLERI.sth_evrakno_sira, STOK_HAREKETLERI.sth_evrakno_seri,  " _
                                     + " STOK_HAREKETLERI.sth_tutar FROM STOK_HAREKETLERI LEFT OUTER JOIN " _
@@ -44,19 +45,20 @@ Partial Public Class Cls_Evrak
                 ' After the empty loop, i ends at k + 1, so Space(i) pads each name to 41
                 ' characters before the quantity. A 10-character name gives k = 30, i = 31. Names
                 ' of 41 or more characters leave i at 0, with no padding.
-                k = 40 - Len(Dosyaoku.Item("isim"))
+                k = 40 - Len(Dosyaoku.Item("isim") & "")
                 For i = j To k
 
                 Next i
 
                 yaz.WriteLine(Dosyaoku.Item("isim") & Space(i) & CType(Dosyaoku.Item("miktar"), Object).ToString)
                 ' The code line is cut to its first 35 characters.
-                yaz.WriteLine(Mid(Dosyaoku.Item("kod"), 1, 35))
+                yaz.WriteLine(Mid(Dosyaoku.Item("kod") & "", 1, 35))
                 sira = sira + 1
                 yaz.WriteLine("------------------------------------------------")
 
             Loop
         End If
+        Dosyaoku.Close()
         yaz.WriteLine("")
         yaz.WriteLine("------------------------------------------------")
         yaz.WriteLine("------------------------------------------------")
@@ -270,7 +272,8 @@ Partial Public Class Cls_Evrak
                     If Len(tl) > 4 Then
                         If Len(tl) > 5 Then
                             If Len(tl) > 6 Then
-
+                                ' The millions, then the last six digits read on their own.
+                                sf = tlcevir(Left(tl, Len(tl) - 6)) & " MILYON" & tlcevir(CStr(CLng(Right(tl, 6))))
 
 
                             Else
@@ -301,6 +304,8 @@ Partial Public Class Cls_Evrak
                          basamakbir(CType(basamak(Len(tl) - 2), Integer)) + " YUZ" + _
                          basamakon(CType(basamak(3), Integer)) + _
                          basamakbir(CType(basamak(4), Integer))
+                        ' A thousands digit of 1 is read as "BIN", so 1234 gives " BIN IKI YUZ ...".
+                        sf = Replace(sf, "BIR BIN", "BIN")
 
                     End If
 

@@ -28,19 +28,21 @@ Partial Public Class Cls_Evrak
             Dim jsonStr As String
 
             ' For Turkish origin etiket is already "RAFTR" here, so etiket_tip is 1. Quotes are
-            ' written as \" so the object can sit as a string value inside strPost. Price and unit
-            ' price go in unquoted, as numbers.
-            jsonStr = "{\""sto_kisa_ismi\"":\""" & stokadi & "\"",\""bar_kodu\"":\""" & girilenstokkodu & "\"",\""mensei\"":\""" & mensei & "\"",\""fid_yenifiy_tutar\"":" & girilensatisfiyati & ",\""sto_birim_fiyat\"":" & birimfiyati & ",\""fid_tarih\"":\""" & stokfiyatdegisikliktarihial(girilenstokkodu) & "\"",\""firma_adi\"":\""" & param_sirketadi & "\"",\""etiket_tip\"":" & IIf(etiket = "RAF", 0, 1) & "}"
+            ' written as \" so the object can sit as a string value inside strPost; a quote or
+            ' backslash in the name or company is escaped for both levels. Price and unit price go
+            ' in unquoted, as numbers.
+            jsonStr = "{\""sto_kisa_ismi\"":\""" & Replace(Replace(stokadi, "\", "\\\\"), """", "\\\""") & "\"",\""bar_kodu\"":\""" & girilenstokkodu & "\"",\""mensei\"":\""" & mensei & "\"",\""fid_yenifiy_tutar\"":" & girilensatisfiyati & ",\""sto_birim_fiyat\"":" & birimfiyati & ",\""fid_tarih\"":\""" & stokfiyatdegisikliktarihial(girilenstokkodu) & "\"",\""firma_adi\"":\""" & Replace(Replace(param_sirketadi, "\", "\\\\"), """", "\\\""") & "\"",\""etiket_tip\"":" & IIf(etiket = "RAF", 0, 1) & "}"
             Dim strPost As String
             strPost = "{""MITATEC PDA"":""" & jsonStr & """}"
             Cls_Lisans.Etiket_Gonder(strPost)
 
         Else
             ' FileMode.Open throws if the template file is not there.
-            Dim Dosya As New FileStream(path & "\" & etiket & ".prn", FileMode.Open)
+            Dim Dosya As New FileStream(path & "\" & etiket & ".prn", FileMode.Open, FileAccess.Read)
             Dim DosyaYaz As FileStream
             Dim dosyaoku As New StreamReader(Dosya, System.Text.ASCIIEncoding.Default)
             dsyn = dosyaoku.ReadToEnd
+            dosyaoku.Close()
             etiketstokadi = stokadi
             If param_kisaisimgoster = "E" Then
                 etiketstokadi = kisaisim
@@ -61,17 +63,16 @@ Partial Public Class Cls_Evrak
                 If Len(girilenstokkodu) = 8 Then
                     ' The name is split over two 30-character lines; anything past 60 characters
                     ' is dropped.
+                    dsyn = Replace(dsyn, "E30", "E80")
                     dsyn = Replace(dsyn, "@STOKADI1@", Mid(etiketstokadi, 1, 30))
                     dsyn = Replace(dsyn, "@STOKADI2@", Mid(etiketstokadi, 31, 30))
                     dsyn = Replace(dsyn, "@FIYAT@", girilensatisfiyati)
                     dsyn = Replace(dsyn, "@SIRKETADI@", param_sirketadi)
                     dsyn = Replace(dsyn, "@BARKOD@", Mid(girilenstokkodu, 1, 7))
-                    dsyn = Replace(dsyn, "E30", "E80")
                     dsyn = Replace(dsyn, "@TARIH@", Mid(stokfiyatdegisikliktarihial(girilenstokkodu), 1, 12))
                     dsyn = Replace(dsyn, "@MENSEI@", Mid(mensei, 1, 20))
-                    ' "#.##" drops leading and trailing zeros: 0.5 gives ".5". YENI uses "0.00"
-                    ' instead.
-                    dsyn = Replace(dsyn, "@BIRIMFIYAT@", Format(birimfiyati, "#.##"))
+                    ' "0.##" drops trailing zeros: 0.5 gives "0.5". YENI uses "0.00" instead.
+                    dsyn = Replace(dsyn, "@BIRIMFIYAT@", Format(birimfiyati, "0.##"))
                 Else
                     dsyn = Replace(dsyn, "@STOKADI1@", Mid(etiketstokadi, 1, 30))
                     dsyn = Replace(dsyn, "@STOKADI2@", Mid(etiketstokadi, 31, 30))
@@ -80,12 +81,12 @@ Partial Public Class Cls_Evrak
                     dsyn = Replace(dsyn, "@BARKOD@", Mid(girilenstokkodu, 1, 12))
                     dsyn = Replace(dsyn, "@TARIH@", Mid(stokfiyatdegisikliktarihial(girilenstokkodu), 1, 12))
                     dsyn = Replace(dsyn, "@MENSEI@", Mid(mensei, 1, 20))
-                    dsyn = Replace(dsyn, "@BIRIMFIYAT@", Format(birimfiyati, "#.##"))
+                    dsyn = Replace(dsyn, "@BIRIMFIYAT@", Format(birimfiyati, "0.##"))
                 End If
             ElseIf param_etikettipi = "6N" Then
                 If Len(girilenstokkodu) = 8 Then
                     ' 6N fills no origin or unit price fields.
-                    dsyn = Replace(Replace(Replace(Replace(Replace(Replace(Replace(dsyn, "@STOKADI1@", Mid(etiketstokadi, 1, 30)), "@STOKADI2@", Mid(etiketstokadi, 31, 30)), "@FIYAT@", girilensatisfiyati), "@SIRKETADI@", param_sirketadi), "@BARKOD@", Mid(girilenstokkodu, 1, 7)), "E30", "E80"), "@TARIH@", Mid(stokfiyatdegisikliktarihial(girilenstokkodu), 1, 12))
+                    dsyn = Replace(Replace(Replace(Replace(Replace(Replace(Replace(dsyn, "E30", "E80"), "@STOKADI1@", Mid(etiketstokadi, 1, 30)), "@STOKADI2@", Mid(etiketstokadi, 31, 30)), "@FIYAT@", girilensatisfiyati), "@SIRKETADI@", param_sirketadi), "@BARKOD@", Mid(girilenstokkodu, 1, 7)), "@TARIH@", Mid(stokfiyatdegisikliktarihial(girilenstokkodu), 1, 12))
                 Else
                     dsyn = Replace(Replace(Replace(Replace(Replace(Replace(dsyn, "@STOKADI1@", Mid(etiketstokadi, 1, 30)), "@STOKADI2@", Mid(etiketstokadi, 31, 30)), "@FIYAT@", girilensatisfiyati), "@SIRKETADI@", param_sirketadi), "@BARKOD@", Mid(girilenstokkodu, 1, 12)), "@TARIH@", Mid(stokfiyatdegisikliktarihial(girilenstokkodu), 1, 12))
                 End If
@@ -119,12 +120,12 @@ Partial Public Class Cls_Evrak
                 End If
 
                 If Len(girilenstokkodu) = 8 Then
+                    dsyn = Replace(dsyn, "E30", "E80")
                     dsyn = Replace(dsyn, "@STOKADI1@", Mid(etiketstokadi, 1, 30))
                     dsyn = Replace(dsyn, "@STOKADI2@", Mid(etiketstokadi, 31, 30))
                     dsyn = Replace(dsyn, "@FIYAT@", yenifiyat)
                     dsyn = Replace(dsyn, "@SIRKETADI@", param_sirketadi)
                     dsyn = Replace(dsyn, "@BARKOD@", Mid(girilenstokkodu, 1, 7))
-                    dsyn = Replace(dsyn, "E30", "E80")
                     dsyn = Replace(dsyn, "@TARIH@", Mid(stokfiyatdegisikliktarihial(girilenstokkodu), 1, 12))
                     dsyn = Replace(dsyn, "@MENSEI@", Mid(mensei, 1, 20))
                     dsyn = Replace(dsyn, "@BIRIMFIYAT@", Format(birimfiyati, "0.00"))
@@ -140,9 +141,9 @@ Partial Public Class Cls_Evrak
 
                 End If
             Else
-                ' Execution goes on, so the template is still written and sent with its
-                ' placeholders unfilled.
+                ' Nothing is written or sent for a type no branch knows.
                 mesajhata(param_etikettipi & " Etiket Dizaynı Tanımlı Değil.")
+                Exit Sub
             End If
 
             ' etikt.txt is recreated on every call.
@@ -152,11 +153,10 @@ Partial Public Class Cls_Evrak
             DosyaYazici.WriteLine(dsyn)
             DosyaYazici.Flush()
             DosyaYazici.Close()
-            dosyaoku.Close()
             DosyaYaz.Close()
 
-            ' A UNC share gets a file copy. If that fails, cmd copy is tried; quotes are stripped
-            ' so the paths cannot break the quoted arguments.
+            ' A UNC share gets a file copy. If that fails, the system's cmd copy is tried; quotes
+            ' are stripped so the paths cannot break the quoted arguments.
             If Mid(param_etiketyazici, 1, 2) = "\\" Then
                 Try
                     File.Copy(path & "\etikt.txt", param_etiketyazici & "\etikt.txt", True)
@@ -164,7 +164,7 @@ Partial Public Class Cls_Evrak
                     File.Delete(path & "\etikt.txt")
                 Catch ex As Exception
                     Try
-                        Shell("windows\cmd.exe /c copy """ & Replace(path, """", "") & "\etikt.txt"" """ & Replace(param_etiketyazici, """", "") & "\etikt.txt""")
+                        Shell(Environ("ComSpec") & " /c copy """ & Replace(path, """", "") & "\etikt.txt"" """ & Replace(param_etiketyazici, """", "") & "\etikt.txt""")
                     Catch ex1 As Exception
                         mesajhata(param_etiketyazici & vbCr & ex1.Message & vbCr & Err.Description)
                     End Try

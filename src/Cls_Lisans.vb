@@ -64,6 +64,7 @@ Public Class Cls_Lisans
                     End If
                     iBytesRead += iRead
                     iBytesToRead -= iRead
+                    If iBytesToRead = 0 Then ReDim Preserve Buffer(2 * Buffer.Length - 1) : iBytesToRead = Buffer.Length - iBytesRead
                 End While
                 System.IO.File.Delete("update.exe")
                 Dim fstream As New System.IO.FileStream(Cls_Mikro.path + "\update.exe", System.IO.FileMode.Create, System.IO.FileAccess.Write)
@@ -90,6 +91,7 @@ Public Class Cls_Lisans
                         End If
                         iBytesRead += iRead
                         iBytesToRead -= iRead
+                        If iBytesToRead = 0 Then ReDim Preserve Buffer(2 * Buffer.Length - 1) : iBytesToRead = Buffer.Length - iBytesRead
                     End While
                     System.IO.File.Delete("update.exe")
                     Dim fstream As New System.IO.FileStream(Cls_Mikro.path + "\update.exe", System.IO.FileMode.Create, System.IO.FileAccess.Write)

@@ -19,11 +19,11 @@ Partial Public Class Cls_Evrak
         Dim x As Object
         ' The RIGHT OUTER JOIN keeps movement lines whose stock code has no STOKLAR row, and their
         ' name and unit come back null. fiyat is the unit price: tutar 25.00 over miktar 2 gives
-        ' 12.50. sira is the 1-based line number.
+        ' 12.50, and 0 for a line with no quantity. sira is the 1-based line number.
         SQLstring1 = "SELECT STOK_HAREKETLERI.sth_satirno + 1 AS sira, " + _
                       "STOKLAR.sto_birim1_ad as birim,STOKLAR.sto_isim AS isim, " + _
                       "STOK_HAREKETLERI.sth_miktar AS miktar, " + _
-                    "STOK_HAREKETLERI.sth_tutar / STOK_HAREKETLERI.sth_miktar AS fiyat, " + _
+                    "COALESCE(STOK_HAREKETLERI.sth_tutar / NULLIF(STOK_HAREKETLERI.sth_miktar, 0), 0) AS fiyat, " + _
                     "STOK_HAREKETLERI.sth_tutar AS tutar,STOK_HAREKETLERI.sth_vergi_pntr AS vergipntr, " + _
                     "STOK_HAREKETLERI.sth_vergi AS vergi " + _
                     "FROM STOKLAR RIGHT OUTER JOIN STOK_HAREKETLERI ON " + _
@@ -33,7 +33,7 @@ Partial Public Class Cls_Evrak
 "STOK_HAREKETLERI.sth_tutar, STOK_HAREKETLERI.sth_miktar, " + _
  "STOK_HAREKETLERI.sth_satirno,STOK_HAREKETLERI.sth_vergi_pntr, " + _
  "STOK_HAREKETLERI.sth_vergi, STOK_HAREKETLERI.sth_satirno + 1, " + _
- "STOK_HAREKETLERI.sth_tutar / STOK_HAREKETLERI.sth_miktar,STOKLAR.sto_birim1_ad " + _
+ "STOK_HAREKETLERI.sth_tutar / NULLIF(STOK_HAREKETLERI.sth_miktar, 0),STOKLAR.sto_birim1_ad " + _
 "HAVING      ( STOK_HAREKETLERI.sth_evrakno_seri = @seri) AND " + _
   "( STOK_HAREKETLERI.sth_evrakno_sira = @sira) ORDER BY sira"
         sqlstring2 = "SELECT cari_kod, cari_unvan1, cari_unvan2, " + _
@@ -59,7 +59,6 @@ Partial Public Class Cls_Evrak
         dosya = New System.IO.StreamWriter(strdosyasatiroku)
         If okuyucu1.RecordsAffected = 0 Then GoTo cariyok
         Do While okuyucu1.Read
-' This is the target of the page-break jump below, from which the header is written again.
 bukalamakodu:
             dosya.WriteLine("                                                " & _
             (Format(Date.Now, ("dd-MM-yyyy"))))
@@ -117,6 +116,7 @@ bukalamakodu:
 
         Loop
 cariyok:
+        okuyucu1.Close()
 
         If okuyucu.RecordsAffected = 0 Then GoTo yazi
 
@@ -129,7 +129,7 @@ cariyok:
             ' width minus the text length plus one, and that number becomes the padding. A
             ' 10-character name gives j = 21. Text at or over the width leaves the counter at 0,
             ' so no padding is added.
-            For j = 0 To 30 - Len(turkcekarakterecevir(Mid(okuyucu("isim"), 1, 40)))
+            For j = 0 To 30 - Len(turkcekarakterecevir(Mid(okuyucu("isim") & "", 1, 40)))
 
             Next
 
@@ -137,7 +137,7 @@ cariyok:
 
             Next
 
-            For n = 0 To 4 - Len(okuyucu("birim"))
+            For n = 0 To 4 - Len(okuyucu("birim") & "")
 
             Next
             For kdv1 = 0 To 5 - Len(Format(okuyucu("fiyat"), ("0.00")))
@@ -152,7 +152,7 @@ cariyok:
             _FaturaAT = _FaturaAT + okuyucu("tutar")
 
             ' Pointers 0 and 1 both add to _faturakdv1 and print rate 0. Pointer 2 prints 1, 3
-            ' prints 8 and 4 prints 18. Any other pointer adds its tax to no total and keeps the
+            ' prints 10 and 4 prints 20. Any other pointer adds its tax to no total and keeps the
             ' rate printed on the previous line.
             If okuyucu("vergipntr") = 0 Then
 
@@ -171,29 +171,30 @@ cariyok:
             ElseIf okuyucu("vergipntr") = 3 Then
 
                 _faturakdv10 = _faturakdv10 + okuyucu("vergi")
-                faturakdv = 8
+                faturakdv = 10
 
             ElseIf okuyucu("vergipntr") = 4 Then
 
                 _faturakdv20 = _faturakdv20 + okuyucu("vergi")
-                faturakdv = 18
+                faturakdv = 20
 
             End If
 
             ' Mid keeps at most two digits of the rate.
-            dosya.WriteLine("" + turkcekarakterecevir(Mid(okuyucu("isim"), 1, 40)) + Space((j)) + Format(okuyucu("miktar"), ("0")) + Space(m) _
-              + turkcekarakterecevir(Mid(okuyucu("birim"), 1, 4)) + Space(n) + Format(okuyucu("fiyat"), ("0.00")) + Space(kdv1) _
+            dosya.WriteLine("" + turkcekarakterecevir(Mid(okuyucu("isim") & "", 1, 40)) + Space((j)) + Format(okuyucu("miktar"), ("0")) + Space(m) _
+              + turkcekarakterecevir(Mid(okuyucu("birim") & "", 1, 4)) + Space(n) + Format(okuyucu("fiyat"), ("0.00")) + Space(kdv1) _
               + Mid(faturakdv, 1, 2) + Space(kdv) + Format(okuyucu("tutar"), ("0.00")))
 
 
         Loop
 
-        ' A subtotal of 100.00 with 8.00 and 18.00 VAT gives 126.00. The _faturakdv1 and
-        ' _faturakdv2 totals are included here although no line prints them.
+        ' A subtotal of 100.00 with 10.00 and 20.00 VAT gives 130.00. The _faturakdv1 total is
+        ' included here although no line prints it.
         _faturaGT = _FaturaAT + _faturakdv1 + _faturakdv2 + _faturakdv10 + _faturakdv20
         dosya.WriteLine("")
         dosya.WriteLine("")
         dosya.WriteLine("                                      ARA TOPLAM    :" + Format(_FaturaAT, ("0.00")))
+        dosya.WriteLine("                                      KDV  %1       :" + Format(_faturakdv2, ("0.00")))
         dosya.WriteLine("                                      KDV  %10      :" + Format(_faturakdv10, ("0.00")))
         dosya.WriteLine("                                      KDV  %20      :" + Format(_faturakdv20, ("0.00")))
         dosya.WriteLine("                                      GENEL TOPLAM  :" + Format(_faturaGT, ("0.00")))
@@ -203,7 +204,7 @@ cariyok:
         okuyucu.Close()
         dosya.WriteLine("")
 
-        ' A page holds 36 item lines. A full page gets four blank lines and then the header again.
+        ' A page holds 36 item lines. A full page gets four blank lines and then the footer.
         ' Otherwise blank lines are written for satirsayisi to 36 inclusive (10 lines give 27
         ' blanks), so the footer stays in place.
         If satirsayisi = 36 Then
@@ -212,7 +213,7 @@ cariyok:
             dosya.WriteLine("")
             dosya.WriteLine("")
             satirsayisi = 0
-            GoTo bukalamakodu
+            GoTo yazi
 
         Else
             For x = satirsayisi To 36
@@ -239,6 +240,9 @@ yazi:
         Exit Sub
 hata:
         Cls_Mikro.mesajhata(Err.Description)
+        If dosya IsNot Nothing Then dosya.Close()
+        If okuyucu1 IsNot Nothing Then okuyucu1.Close()
+        If okuyucu IsNot Nothing Then okuyucu.Close()
         GC.Collect()
 
     End Sub

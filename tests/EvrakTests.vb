@@ -3,9 +3,9 @@ Public Class EvrakTests
 
     Private Sub OrnekEvrak(ByVal dosya As String)
         Calistir(dosya, "INSERT INTO STOKLAR VALUES ('S1','ELMA','KG'),('S2','ARMUT','AD'),('S3','KIRAZ','KG');" &
-            "INSERT INTO CARI_HESAPLAR VALUES ('C1','ŞAHİN TİCARET','LTD','sahin@ornek.com','KADIKÖY','123');" &
+            "INSERT INTO CARI_HESAPLAR VALUES ('C1','ŞAHİN TİCARET','LTD','satis.muhasebe@sahinticaret.com.tr','KADIKÖY','123');" &
             "INSERT INTO STOK_HAREKETLERI (sth_evrakno_seri,sth_evrakno_sira,sth_satirno,sth_stok_kod,sth_cari_kodu,sth_tip,sth_miktar,sth_tutar,sth_vergi_pntr,sth_vergi,sth_cikis_depo_no,sth_checksum) VALUES " &
-            "('A',5,0,'S1','C1',0,2,25,3,2,1,0),('A',5,1,'S2','C1',1,1,100,4,18,1,0),('B',6,0,'S3','C1',0,9,9,1,0,1,0);")
+            "('A',5,0,'S1','C1',0,2,25,3,2,1,0),('A',5,1,'S2','C1',1,1,100,4,18,1,0),('A',5,2,'S9','C1',0,0,5,2,0.05,1,0),('B',6,0,'S3','C1',0,9,9,1,0,1,0);")
     End Sub
 
     <Fact>
@@ -21,9 +21,14 @@ Public Class EvrakTests
         Dim satirlar = DosyaSatirlari(klasor & "/fatura.txt")
         Assert.Equal("C1", satirlar(5))
         Assert.Equal("SAHIN TICARET", satirlar(6))
-        Assert.Contains("ELMA" & Space(27) & "2" & Space(5) & "KG" & Space(3) & "12.50" & Space(1) & "8" & Space(5) & "25.00", satirlar)
-        Assert.Contains("ARMUT" & Space(26) & "1" & Space(5) & "AD" & Space(3) & "100.00" & "18" & Space(4) & "100.00", satirlar)
-        Assert.Contains(Space(38) & "GENEL TOPLAM  :145.00", satirlar)
+        ' An e-mail over 30 characters goes on on the next line.
+        Assert.Equal({"satis.muhasebe@sahinticaret.co", "m.tr"}, {satirlar(8), satirlar(9)})
+        Assert.Contains("ELMA" & Space(27) & "2" & Space(5) & "KG" & Space(3) & "12.50" & Space(1) & "10" & Space(5) & "25.00", satirlar)
+        Assert.Contains("ARMUT" & Space(26) & "1" & Space(5) & "AD" & Space(3) & "100.00" & "20" & Space(4) & "100.00", satirlar)
+        ' A line with no stock record and no quantity: no name, unit or price.
+        Assert.Contains(Space(31) & "0" & Space(10) & "0.00" & Space(2) & "1" & Space(5) & "5.00", satirlar)
+        Assert.Contains(Space(38) & "KDV  %1       :0.05", satirlar)
+        Assert.Contains(Space(38) & "GENEL TOPLAM  :150.05", satirlar)
         Assert.Equal(File.ReadAllBytes(klasor & "/fatura.txt"), Teslim(yazici, klasor & "/yazici.bin"))
     End Sub
 
@@ -47,6 +52,15 @@ Public Class EvrakTests
             Cls_Evrak.depodurumguven(2)
         End Using
         Assert.Contains("  DEPO DONUS", DosyaSatirlari(klasor & "/cikis.txt"))
+        ' 36 items fill the page, and the list is still printed.
+        klasor = Kur()
+        Cls_Mikro.param_evrakyazici2 = "\\" & klasor.TrimStart("/"c).Replace("/", "\")
+        Calistir(klasor & "/pda.sdf", String.Concat(Enumerable.Range(10, 36).Select(Function(n) "INSERT INTO STOKLAR VALUES ('K" & n & "','URUN" & n & "','AD'); INSERT INTO STOK_HAREKETLERI (sth_stok_kod,sth_tip,sth_miktar,sth_checksum) VALUES ('K" & n & "',0,1,0);")))
+        Using c As New Cevaplayici()
+            Cls_Evrak.depodurumguven(1)
+            Assert.Equal({"Evrak Basım İşlemi Tamamlandı."}, c.Mesajlar)
+        End Using
+        Assert.Equal(36, DosyaSatirlari(klasor & "/etikt.PRN").Count(Function(s) s.EndsWith(" AD")))
     End Sub
 
     <Fact>
@@ -64,15 +78,22 @@ Public Class EvrakTests
         Assert.Equal(" YEDI", Cls_Evrak.tlcevir("7"))
         Assert.Equal(" KIRK BES", Cls_Evrak.tlcevir("45"))
         Assert.Equal(" IKI YUZ ELLI ", Cls_Evrak.tlcevir("250"))
-        Assert.Equal(" BIR BIN IKI YUZ OTUZ DORT", Cls_Evrak.tlcevir("1234"))
+        Assert.Equal(" BIN IKI YUZ OTUZ DORT", Cls_Evrak.tlcevir("1234"))
         Assert.Equal(" ON IKI BIN UC YUZ KIRK BES", Cls_Evrak.tlcevir("12345"))
         Assert.Equal(" DOKUZ YUZ DOKSAN DOKUZ BIN DOKUZ YUZ DOKSAN DOKUZ", Cls_Evrak.tlcevir("999999"))
+        Assert.Equal(" BIR MILYON IKI YUZ OTUZ DORT BIN BES YUZ ALTMIS YEDI", Cls_Evrak.tlcevir("1234567"))
+        Assert.Equal("YALNIZ  ON IKI MILYON  TL,  KURUSTUR.", Cls_Evrak.yaziyacevir("12000000"))
     End Sub
 
     ' URUN asks the label count and is made once; RAF is made once; both stay when present.
     Private Sub SablonYazar(ByVal yazici As Action(Of Object), ByVal urunSatiri As String, ByVal rafSatiri As String)
         Dim klasor = Kur()
         Cls_Mikro.girilenstokkodu = "86912345"
+        ' No count given: no template, and the next call asks again.
+        Using c As New Cevaplayici("")
+            yazici("URUN")
+        End Using
+        Assert.False(File.Exists(klasor & "/urun.prn"))
         Using c As New Cevaplayici("2")
             yazici("URUN")
             Assert.Equal(1, c.Sorular)
@@ -123,7 +144,7 @@ Public Class EvrakTests
         Assert.Contains("A800,200,2,2,2,2,N,""OZGUR CIFTCI""", satirlar)
         Assert.Contains("A800,150,2,2,2,2,N,""ATATURK CADDESI NO 12 DAIRE 3 """, satirlar)
         Assert.Contains("A800,100,2,2,2,2,N,""SISLI MERKEZ""", satirlar)
-        Assert.Contains("A800,100,2,2,2,2,N,""SISLI ISTANBUL""", satirlar)
+        Assert.Contains("A800,50,2,2,2,2,N,""SISLI ISTANBUL""", satirlar)
     End Sub
 
     ' A label: template in the program folder, item fields set, printer a share folder.
@@ -142,12 +163,13 @@ Public Class EvrakTests
             If mesajlar IsNot Nothing Then mesajlar.AddRange(c.Mesajlar)
         End Using
         Assert.False(File.Exists(klasor & "/etikt.txt"))
+        If Not File.Exists(klasor & "/paylasim/etikt.txt") Then Return Nothing
         Return File.ReadAllText(klasor & "/paylasim/etikt.txt").TrimEnd()
     End Function
 
     <Fact>
     Public Sub EtiketbasZebraPaylasimaGider()
-        Assert.Equal("CIKOLATALI GOFRET SUTLU FINDIK|LI BUYUK BOY PAKET|12.50|MITATEC GRUP|869123456789|E30|01.12.2026|ALMANYA|.5",
+        Assert.Equal("CIKOLATALI GOFRET SUTLU FINDIK|LI BUYUK BOY PAKET|12.50|MITATEC GRUP|869123456789|E30|01.12.2026|ALMANYA|0.5",
                      Etiket("ZEBRA", "RAF", "8691234567890", "12.50"))
     End Sub
 
@@ -161,9 +183,9 @@ Public Class EvrakTests
         Assert.EndsWith("|0.50", Etiket("YENI", "RAF", "8691234567890", "12.50"))
         ' A Turkish origin loads the TR template.
         Assert.Contains("|TÜRKİYE|", Etiket("ZEBRA", "RAFTR", "8691234567890", "12.50", "TÜRKİYE"))
-        ' An unknown type is reported, and the template still goes out unfilled.
+        ' An unknown type is reported, and nothing goes out.
         Dim mesajlar As New List(Of String)
-        Assert.StartsWith("@STOKADI1@|", Etiket("XYZ", "RAF", "8691234567890", "12.50", mesajlar:=mesajlar))
+        Assert.Null(Etiket("XYZ", "RAF", "8691234567890", "12.50", mesajlar:=mesajlar))
         Assert.Equal({"XYZ Etiket Dizaynı Tanımlı Değil."}, mesajlar)
     End Sub
 End Class

@@ -46,6 +46,16 @@ Public Class LisansTests
             Assert.Equal({"Güncel Versiyon Bulundu. İndirilsin mi?" & vbCr & "Yenilikler : " & vbCr & "Yeni rapor"}, c.Mesajlar)
         End Using
         Assert.False(File.Exists(klasor & "/update.exe"))
+        ' Yes: the whole update is written beside pda, however large (Mono then won't start it).
+        Dim guncelleme(10000000 + 5000) As Byte
+        File.WriteAllBytes(IO.Path.Combine(SunucuKlasoru, "update.exe"), guncelleme)
+        Using c As New Cevaplayici()
+            Try
+                Cls_Lisans.Api_Versiyon_Kontrolu()
+            Catch ex As ComponentModel.Win32Exception
+            End Try
+        End Using
+        Assert.Equal(guncelleme.Length, New FileInfo(klasor & "/update.exe").Length)
         Assert.Equal("1", Cls_Lisans.Api_Versiyon_Guncelle("AB12"))
         Assert.EndsWith("AB12 1.0.0.0", File.ReadAllLines(IO.Path.Combine(SunucuKlasoru, "surumler.txt")).Last())
     End Sub

@@ -5,7 +5,7 @@ Public Class OnlineTests
         Calistir(SunucuDb, "INSERT INTO STOKLAR VALUES ('S1','ELMA','KG'),('S2','ARMUT','AD'),('S3','KİRAZ','KG');" &
             "INSERT INTO CARI_HESAPLAR VALUES ('C1','ŞAHİN TİCARET','LTD','sahin@ornek.com','KADIKÖY','123'),('C2','ADSIZ',NULL,'','','');" &
             "INSERT INTO STOK_HAREKETLERI (sth_evrakno_seri,sth_evrakno_sira,sth_satirno,sth_stok_kod,sth_cari_kodu,sth_miktar,sth_tutar,sth_vergi_pntr,sth_vergi) VALUES " &
-            "('A',5,0,'S1','C1',2,25,3,2),('A',5,1,'S2','C1',1,100,4,18),('A',5,2,'S3','C2',3,30,1,0);")
+            "('A',5,0,'S1','C1',2,25,3,2),('A',5,1,'S2','C1',1,100,4,18),('A',5,2,'S3','C2',3,30,1,0),('A',5,3,'S9','C1',0,5,2,0.05);")
         Menum().TextBox1.Text = "A"
         Menum().TextBox2.Text = "5"
     End Sub
@@ -22,8 +22,11 @@ Public Class OnlineTests
         End Using
         Dim satirlar = DosyaSatirlari(klasor & "/fatura.txt")
         Assert.Equal("SAHIN TICARET", satirlar(6))
-        Assert.Contains("ELMA" & Space(27) & "2" & Space(5) & "KG" & Space(3) & "12.50" & Space(1) & "8" & Space(5) & "25.00", satirlar)
-        Assert.Contains(Space(38) & "GENEL TOPLAM  :175.00", satirlar)
+        Assert.Contains("ELMA" & Space(27) & "2" & Space(5) & "KG" & Space(3) & "12.50" & Space(1) & "10" & Space(5) & "25.00", satirlar)
+        ' A line with no stock record and no quantity: no name, unit or price.
+        Assert.Contains(Space(31) & "0" & Space(10) & "0.00" & Space(2) & "1" & Space(5) & "5.00", satirlar)
+        Assert.Contains(Space(38) & "KDV  %1       :0.05", satirlar)
+        Assert.Contains(Space(38) & "GENEL TOPLAM  :180.05", satirlar)
         Assert.Equal(File.ReadAllBytes(klasor & "/fatura.txt"), Teslim(yazici, klasor & "/yazici.bin"))
     End Sub
 
@@ -39,17 +42,26 @@ Public Class OnlineTests
             Cls_Evrak.faturabaspc("C1", "V", 1)
         End Using
         Dim satirlar = DosyaSatirlari(klasor & "/fatura.txt")
-        ' Pointer 5 counts in no total; 0, 1 and 2 count in the grand total without a line.
+        ' Pointer 5 counts in no total; 0 and 1 count in the grand total without a line.
         Assert.Contains(Space(38) & "ARA TOPLAM    :60.00", satirlar)
+        Assert.Contains(Space(38) & "KDV  %1       :4.00", satirlar)
         Assert.Contains(Space(38) & "KDV  %10      :8.00", satirlar)
         Assert.Contains(Space(38) & "KDV  %20      :16.00", satirlar)
         Assert.Contains(Space(38) & "GENEL TOPLAM  :91.00", satirlar)
         ' Pointer 5 keeps the rate of the line before it.
-        Assert.EndsWith("18" & Space(4) & "10.00", satirlar.Single(Function(s) s.StartsWith("URUN5")))
+        Assert.EndsWith("20" & Space(4) & "10.00", satirlar.Single(Function(s) s.StartsWith("URUN5")))
         ' 6 lines: 31 blanks, for line 6 to 36, keep the footer in place.
         Dim ilk = Array.FindIndex(satirlar, Function(s) s.StartsWith("            YALNIZ"))
         Dim son = Array.FindIndex(satirlar, Function(s) s.StartsWith(" YALNIZ"))
         Assert.Equal(1 + 31 + 1 + 1, son - ilk)
+        ' 36 lines fill the page, and the invoice is still printed.
+        Calistir(SunucuDb, "INSERT INTO STOK_HAREKETLERI (sth_evrakno_seri,sth_evrakno_sira,sth_satirno,sth_stok_kod,sth_miktar,sth_tutar,sth_vergi_pntr,sth_vergi) VALUES " &
+            String.Join(",", Enumerable.Range(0, 36).Select(Function(n) "('W',1," & n & ",'X0',1,1,0,0)")))
+        Using c As New Cevaplayici()
+            Cls_Evrak.faturabaspc("C1", "W", 1)
+            Assert.Equal({"Evrak Basım İşlemi Tamamlandı."}, c.Mesajlar)
+        End Using
+        Assert.Equal(36, DosyaSatirlari(klasor & "/fatura.txt").Count(Function(s) s.StartsWith("URUN0")))
     End Sub
 
     <Fact>
@@ -62,11 +74,12 @@ Public Class OnlineTests
         Dim satirlar = DosyaSatirlari(klasor & "/fis.txt")
         Assert.Equal("*************** FİYAT TEKLİFİDİR **************", satirlar(1))
         Assert.Equal("Fis No: 5", satirlar(4))
-        Assert.Equal("ARMUT" & Space(27) & "1" & Space(5) & "118.00", satirlar(6))
-        Assert.Equal("ELMA" & Space(28) & "2" & Space(6) & "27.00", satirlar(7))
-        Assert.Equal("------------------------------------------------", satirlar(8))
-        Assert.Equal("GENEL TOPLAM :" & Space(26) & "175.00", satirlar(9))
-        Assert.Equal("CARİ İSİM : ŞAHİN TİCARET LTD", satirlar(10))
+        Assert.Equal(Space(32) & "0" & Space(7) & "5.05", satirlar(6))
+        Assert.Equal("ARMUT" & Space(27) & "1" & Space(5) & "118.00", satirlar(7))
+        Assert.Equal("ELMA" & Space(28) & "2" & Space(6) & "27.00", satirlar(8))
+        Assert.Equal("------------------------------------------------", satirlar(9))
+        Assert.Equal("GENEL TOPLAM :" & Space(26) & "180.05", satirlar(10))
+        Assert.Equal("CARİ İSİM : ŞAHİN TİCARET LTD", satirlar(11))
         Dim prn = File.ReadAllText(klasor & "/fis.prn")
         Assert.Contains("CARI ISIM : SAHIN TICARET LTD", prn)
         Assert.Equal(Text.Encoding.Default.GetBytes(prn), Teslim(yazici, klasor & "/yazici.bin"))
@@ -81,9 +94,10 @@ Public Class OnlineTests
         Call New Cls_Evrak().fisyaz("A", 5)
         Dim satirlar = DosyaSatirlari(klasor & "/fis.txt")
         ' Len of a float quantity is 8, so the price always stands 8 columns after it.
-        Assert.Equal("KİRAZ" & Space(29) & "3" & Space(8) & "30.00", satirlar(10))
-        Assert.Equal("ARMUT" & Space(29) & "1" & Space(8) & "100.00", satirlar(11))
-        Assert.Equal("GENEL TOPLAM :" & Space(29) & "175.00", satirlar(14))
+        Assert.Equal(Space(34) & "0" & Space(8) & "5.00", satirlar(10))
+        Assert.Equal("KİRAZ" & Space(29) & "3" & Space(8) & "30.00", satirlar(11))
+        Assert.Equal("ARMUT" & Space(29) & "1" & Space(8) & "100.00", satirlar(12))
+        Assert.Equal("GENEL TOPLAM :" & Space(29) & "180.05", satirlar(15))
         Assert.Contains("KIRAZ" & Space(29) & "3", Text.Encoding.Default.GetString(Teslim(yazici, klasor & "/yazici.bin")))
     End Sub
 
@@ -103,6 +117,7 @@ Public Class OnlineTests
         Assert.Equal("HEDEF DEPO......:MERKEZ", satirlar(7))
         Assert.Equal("KİRAZ" & Space(36) & "3", satirlar(15))
         Assert.Equal("S3", satirlar(16))
+        Assert.Equal({Space(41) & "0", ""}, {satirlar(18), satirlar(19)})
         Assert.Contains("KIRAZ" & Space(36) & "3", File.ReadAllText(klasor & "/etikt.PRN"))
         Cls_Mikro.param_evrakciktisi = "KAYNAK"
         Cls_Mikro.param_evrakyazici1 = "127.0.0.1"
@@ -121,7 +136,7 @@ Public Class OnlineTests
 
     <Fact>
     Public Sub HataliKomutIsinHataMesajinaUlasir()
-        Online()
+        Dim klasor = Online()
         Calistir(SunucuDb, "ALTER TABLE CARI_HESAPLAR RENAME COLUMN cari_EMail TO cari_eposta")
         Try
             Using c As New Cevaplayici()
@@ -131,5 +146,14 @@ Public Class OnlineTests
         Finally
             Calistir(SunucuDb, "ALTER TABLE CARI_HESAPLAR RENAME COLUMN cari_eposta TO cari_EMail")
         End Try
+        ' An error once fatura.txt is open (a customer with no e-mail) leaves it free for the next invoice.
+        OrnekEvrak()
+        Calistir(SunucuDb, "INSERT INTO CARI_HESAPLAR VALUES ('C3','ADSIZ','B',NULL,'V','1')")
+        Cls_Mikro.param_evrakyazici1 = "\\" & klasor.TrimStart("/"c).Replace("/", "\")
+        Using c As New Cevaplayici()
+            Cls_Evrak.faturabaspc("C3", "A", 5)
+            Cls_Evrak.faturabaspc("C1", "A", 5)
+            Assert.Equal("Evrak Basım İşlemi Tamamlandı.", c.Mesajlar.Last())
+        End Using
     End Sub
 End Class

@@ -25,6 +25,10 @@ Public Class YaziciTests
         Cls_Evrak.bilgifisiyaz("P", 1)
         Assert.Equal(File.ReadAllBytes(klasor & "/fis.prn"), File.ReadAllBytes(klasor & "/paylasim/etikt.PRN"))
         Assert.Contains("GENEL TOPLAM :" & Space(26) & "11.00", File.ReadAllText(klasor & "/paylasim/etikt.PRN"))
+        ' The next slip replaces it there.
+        Calistir(SunucuDb, "UPDATE STOK_HAREKETLERI SET sth_tutar = 20")
+        Cls_Evrak.bilgifisiyaz("P", 1)
+        Assert.Contains("GENEL TOPLAM :" & Space(26) & "21.00", File.ReadAllText(klasor & "/paylasim/etikt.PRN"))
     End Sub
 
     Private Function Etiket2222(ByVal klasor As String) As String
