@@ -86,24 +86,24 @@ Partial Public Class Cls_Evrak
                 sw.WriteLine("")
                 sw.WriteLine(cari("cari_kod"))
                 If Len(cari("cari_unvan1")) > 30 Then
-                    sw.WriteLine(turkcekarakterecevir(cari("cari_unvan1")).ToString.Substring(0, 30))
+                    sw.WriteLine(turkcekarakterecevir(cari("cari_unvan1")).Substring(0, 30))
                 Else
                     sw.WriteLine(turkcekarakterecevir(cari("cari_unvan1")))
                 End If
 
                 If Len(cari("cari_unvan2")) > 30 Then
-                    sw.WriteLine(turkcekarakterecevir(cari("cari_unvan2")).ToString.Substring(0, 30))
+                    sw.WriteLine(turkcekarakterecevir(cari("cari_unvan2")).Substring(0, 30))
                 Else
                     sw.WriteLine(turkcekarakterecevir(cari("cari_unvan2")))
                 End If
 
                 If Len(cari("cari_EMail")) > 60 Then
-                    sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(0, 30))
-                    sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(30, 30))
+                    sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).Substring(0, 30))
+                    sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).Substring(30, 30))
                 Else
                     If Len(cari("cari_EMail")) > 30 Then
-                        sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(0, 30))
-                        sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).ToString.Substring(30, Len(cari("cari_EMail")) - 30))
+                        sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).Substring(0, 30))
+                        sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")).Substring(30, Len(cari("cari_EMail")) - 30))
                     Else
                         sw.WriteLine(turkcekarakterecevir(cari("cari_EMail")))
                         sw.WriteLine("    ")
@@ -112,9 +112,6 @@ Partial Public Class Cls_Evrak
                 sw.WriteLine("      ")
                 sw.WriteLine("      ")
                 sw.WriteLine("      ")
-                Dim pf As Integer
-                For pf = 0 To 32 - Len(turkcekarakterecevir(cari("cari_vdaire_adi")) & "-" & cari("cari_vdaire_no"))
-                Next
                 sw.WriteLine("      ")
                 sw.WriteLine(Space(10) & turkcekarakterecevir(cari("cari_vdaire_adi")) & "-" & cari("cari_vdaire_no"))
 
@@ -182,7 +179,7 @@ Partial Public Class Cls_Evrak
             sw.WriteLine("                                      GENEL TOPLAM  :" & Format(genel, "0.00"))
             sw.WriteLine("")
             sw.WriteLine("")
-            sw.WriteLine("            " & turkcekarakterecevir(yaziyacevir(Convert.ToString(genel).ToString)))
+            sw.WriteLine("            " & turkcekarakterecevir(yaziyacevir(Convert.ToString(genel))))
 
             evrak.Close()
             sw.WriteLine("")
@@ -201,7 +198,7 @@ Partial Public Class Cls_Evrak
         End If
 
         sw.WriteLine("")
-        sw.WriteLine(" " & yaziyacevir(Convert.ToString(genel).ToString))
+        sw.WriteLine(" " & yaziyacevir(Convert.ToString(genel)))
         sw.WriteLine("")
         sw.WriteLine("")
         sw.WriteLine("")

@@ -59,7 +59,6 @@ Partial Public Class Cls_Evrak
         dosya = New System.IO.StreamWriter(strdosyasatiroku)
         If okuyucu1.RecordsAffected = 0 Then GoTo cariyok
         Do While okuyucu1.Read
-bukalamakodu:
             dosya.WriteLine("                                                " & _
             (Format(Date.Now, ("dd-MM-yyyy"))))
             dosya.WriteLine("                                                " & _
@@ -71,12 +70,12 @@ bukalamakodu:
 
             ' Names are cut to 30 characters to fit the field.
             If (Len(okuyucu1("cari_unvan1"))) > 30 Then
-                dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_unvan1")).ToString.Substring(0, 30)))
+                dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_unvan1")).Substring(0, 30)))
             Else
                 dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_unvan1"))))
             End If
             If (Len(okuyucu1("cari_unvan2"))) > 30 Then
-                dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_unvan2")).ToString.Substring(0, 30)))
+                dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_unvan2")).Substring(0, 30)))
             Else
                 dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_unvan2"))))
             End If
@@ -85,12 +84,12 @@ bukalamakodu:
             ' The e-mail spans two 30-character lines, and characters past 60 are dropped. With 30
             ' characters or fewer, a blank second line keeps the block two lines tall.
             If (Len(okuyucu1("cari_EMail"))) > 60 Then
-                dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail")).ToString.Substring(0, 30)))
-                dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail")).ToString.Substring(30, 30)))
+                dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail")).Substring(0, 30)))
+                dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail")).Substring(30, 30)))
             Else
                 If (Len(okuyucu1("cari_EMail"))) > 30 Then
-                    dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail")).ToString.Substring(0, 30)))
-                    dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail")).ToString.Substring(30, Len(okuyucu1("cari_EMail")) - 30)))
+                    dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail")).Substring(0, 30)))
+                    dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail")).Substring(30, Len(okuyucu1("cari_EMail")) - 30)))
 
                 Else
                     dosya.WriteLine((turkcekarakterecevir(okuyucu1("cari_EMail"))))
@@ -102,11 +101,6 @@ bukalamakodu:
             dosya.WriteLine("      ")
             dosya.WriteLine("      ")
             dosya.WriteLine("      ")
-
-            Dim i As Integer
-            For i = 0 To 32 - Len(turkcekarakterecevir(okuyucu1("cari_vdaire_adi")) + "-" & okuyucu1("cari_vdaire_no"))
-            Next
-
 
             dosya.WriteLine("      ")
 
@@ -200,7 +194,7 @@ cariyok:
         dosya.WriteLine("                                      GENEL TOPLAM  :" + Format(_faturaGT, ("0.00")))
         dosya.WriteLine("")
         dosya.WriteLine("")
-        dosya.WriteLine("            " + turkcekarakterecevir(yaziyacevir(System.Convert.ToString(_faturaGT).ToString)))
+        dosya.WriteLine("            " + turkcekarakterecevir(yaziyacevir(System.Convert.ToString(_faturaGT))))
         okuyucu.Close()
         dosya.WriteLine("")
 
@@ -222,7 +216,7 @@ cariyok:
         End If
 yazi:
         dosya.WriteLine("")
-        dosya.WriteLine(" " & yaziyacevir(System.Convert.ToString(_faturaGT).ToString))
+        dosya.WriteLine(" " & yaziyacevir(System.Convert.ToString(_faturaGT)))
         dosya.WriteLine("")
         dosya.WriteLine("")
         dosya.WriteLine("")

@@ -36,7 +36,6 @@ Partial Public Class Cls_Evrak
         cmd.Parameters.Add(New SqlParameter("@sira", sira))
         Dim dr As SqlDataReader
         dr = cmd.ExecuteReader()
-        Dim esayac As Integer = 0
         ' fisyaz uses the same fis.txt and fis.prn, so a later slip overwrites an earlier one.
         Dim filename As String = path & "\fis.txt"
         Dim sw As StreamWriter = New StreamWriter(filename)
@@ -56,10 +55,9 @@ Partial Public Class Cls_Evrak
                 ' Each row overwrites this, so the customer of the last row read, the lowest
                 ' sth_satirno, is printed.
                 tutar_cari = Trim(dr("unvan1")) & " " & Trim(dr("unvan2"))
-                Dim sayac As Integer = 0
                 ' The empty loop only sets the padding: its counter ends at end+1, or at 0 when
                 ' the end is negative, giving max(0, 40 - name length - Len(Miktar)).
-                For isimm_bosluk = sayac To 39 - Len(Mid(dr("isim") & "", 1, 30)) - Len(dr("Miktar"))
+                For isimm_bosluk = 0 To 39 - Len(Mid(dr("isim") & "", 1, 30)) - Len(dr("Miktar"))
                 Next
 
 
@@ -68,11 +66,10 @@ Partial Public Class Cls_Evrak
 
                 ' Pads the formatted price to 11 columns; "125.50" has 6 characters and gets 5
                 ' spaces.
-                For sayac6 = sayac To 10 - Len(Format((dr("Fiyat")), "0.00"))
+                For sayac6 = 0 To 10 - Len(Format((dr("Fiyat")), "0.00"))
                 Next
 
                 sw.WriteLine(Mid(dr("isim") & "", 1, 30) & Space(isimm_bosluk) & dr("Miktar").ToString & Space(sayac6) & Format((dr("Fiyat")), "0.00"))
-                esayac += 1
 
             Loop
             dr.Close()
@@ -145,7 +142,6 @@ Partial Public Class Cls_Evrak
     ''' </summary>
     Public Sub fisyaz(ByVal seri, ByVal sira)
 
-        Dim kolonismi As String = ""
         Dim ssql As String = "SELECT  STOKLAR.sto_isim AS isim,  STOK_HAREKETLERI.sth_miktar AS Miktar " & _
                          ",STOK_HAREKETLERI.sth_tutar as Fiyat FROM dbo.STOK_HAREKETLERI LEFT OUTER JOIN dbo.STOKLAR ON dbo.STOK_HAREKETLERI.sth_stok_kod = dbo.STOKLAR.sto_kod GROUP BY STOK_HAREKETLERI.sth_vergi,STOK_HAREKETLERI.sth_tutar,STOK_HAREKETLERI.sth_tarih, STOK_HAREKETLERI.sth_tip, " & _
                          "STOK_HAREKETLERI.sth_cins, STOK_HAREKETLERI.sth_normal_iade, STOK_HAREKETLERI.sth_evraktip, STOK_HAREKETLERI.sth_evrakno_sira," & _
@@ -158,7 +154,6 @@ Partial Public Class Cls_Evrak
         cmd.Parameters.Add(New SqlParameter("@sira", sira))
         Dim dr As SqlDataReader
         dr = cmd.ExecuteReader()
-        Dim esayac As Integer = 0
         Dim filename As String = path & "\fis.txt"
         Dim sw As StreamWriter = New StreamWriter(filename)
         sw.WriteLine("************** MALİ DEĞERİ YOKTUR *************")
@@ -176,9 +171,8 @@ Partial Public Class Cls_Evrak
         Else
             Do While dr.Read
 
-                Dim sayac As Integer = 0
                 ' Pads the name to 34 columns, so a 7-character name gets 27 spaces.
-                For isimm_bosluk = sayac To 33 - Len(Mid(dr("isim") & "", 1, 30))
+                For isimm_bosluk = 0 To 33 - Len(Mid(dr("isim") & "", 1, 30))
                 Next
 
 
@@ -187,11 +181,10 @@ Partial Public Class Cls_Evrak
 
                 ' Pads the quantity field to 16 columns before the price; the price itself is not
                 ' aligned.
-                For sayac6 = sayac To 15 - Len(dr("Miktar"))
+                For sayac6 = 0 To 15 - Len(dr("Miktar"))
                 Next
 
                 sw.WriteLine(Mid(dr("isim") & "", 1, 30) & Space(isimm_bosluk) & dr("Miktar").ToString & Space(sayac6) & Format((dr("Fiyat")), "0.00"))
-                esayac += 1
 
             Loop
             dr.Close()
@@ -285,7 +278,6 @@ Partial Public Class Cls_Evrak
         Dim aStreamWriter1 As StreamWriter
         aStreamWriter1 = New StreamWriter(yol)
 
-devam:
         aStreamWriter1.WriteLine(ChrW(27) + "@" + ChrW(27) + "p0" + ChrW(18) + ChrW(27))
         aStreamWriter1.WriteLine("")
         aStreamWriter1.WriteLine("")
@@ -312,7 +304,6 @@ devam:
             isimm = Mid(dr("İsim"), 1, 30)
             miktar = dr("Miktar").ToString
             birim = dr("Birim").ToString
-            turkcekarakterecevir(isimm)
 
             Dim sayac3 As Integer
             Dim sayac As Integer

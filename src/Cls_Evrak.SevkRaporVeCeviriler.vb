@@ -23,9 +23,8 @@ Partial Public Class Cls_Evrak
         SqlCm.Parameters.AddWithValue("@seri", Frm_Menum.TextBox1.Text)
         SqlCm.Parameters.AddWithValue("@sira", Frm_Menum.TextBox2.Text)
         Dosyaoku = SqlCm.ExecuteReader()
-        Dim sira As Integer = 0
         Dim yaz As New StreamWriter(Cls_Mikro.path + "\sevk.txt")
-        Dim i, j, k As Integer
+        Dim i, k As Integer
         yaz.WriteLine("------------------------------------------------")
         yaz.WriteLine("------------------------------------------------")
         yaz.WriteLine("               DEPO SEVK FİŞİ")
@@ -41,19 +40,17 @@ Partial Public Class Cls_Evrak
         If Dosyaoku.RecordsAffected Then
             Do While Dosyaoku.Read
 
-                j = 0
                 ' After the empty loop, i ends at k + 1, so Space(i) pads each name to 41
                 ' characters before the quantity. A 10-character name gives k = 30, i = 31. Names
                 ' of 41 or more characters leave i at 0, with no padding.
                 k = 40 - Len(Dosyaoku.Item("isim") & "")
-                For i = j To k
+                For i = 0 To k
 
                 Next i
 
-                yaz.WriteLine(Dosyaoku.Item("isim") & Space(i) & CType(Dosyaoku.Item("miktar"), Object).ToString)
+                yaz.WriteLine(Dosyaoku.Item("isim") & Space(i) & Dosyaoku.Item("miktar").ToString)
                 ' The code line is cut to its first 35 characters.
                 yaz.WriteLine(Mid(Dosyaoku.Item("kod") & "", 1, 35))
-                sira = sira + 1
                 yaz.WriteLine("------------------------------------------------")
 
             Loop
@@ -86,18 +83,6 @@ Partial Public Class Cls_Evrak
         Dim File As New FileStream(Cls_Mikro.path + "\sevk.txt", FileMode.Open)
         Dim Read As New StreamReader(File)
         Dim yaz_ As String = Read.ReadToEnd
-
-        Dim destString = yaz_
-        Dim sourceChars As Char() = {","c}
-
-        ' Split string based on comma
-        Dim result As String() = destString.Split(sourceChars)
-        Dim s As String
-        For Each s In result
-
-
-        Next
-
 
         ' Only these six upper-case letters are mapped. Lower-case Turkish letters pass to the
         ' printer unchanged.
@@ -236,7 +221,7 @@ Partial Public Class Cls_Evrak
         Dim basamakbir(10), basamakon(13), basamak(13) As String
 
         Dim sf As String = " # SIFIR TL, "
-        Dim s, j As Integer
+        Dim j As Integer
         basamakbir(0) = " SIFIR"
         basamakbir(1) = " BIR"
         basamakbir(2) = " IKI"
@@ -259,7 +244,6 @@ Partial Public Class Cls_Evrak
         basamakon(8) = " SEKSEN"
         basamakon(9) = " DOKSAN"
 
-        s = 0
         ' basamak is indexed from 1 at the leftmost digit, so basamak(Len(tl)) is the units digit.
         For j = Len(tl) To 1 Step -1
             basamak(j) = Mid(tl, j, 1)

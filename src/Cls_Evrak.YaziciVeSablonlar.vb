@@ -24,11 +24,10 @@ Partial Public Class Cls_Evrak
 
         ElseIf Left(yazici, 3) = "COM" Or Left(yazici, 3) = "LPT" Or Left(yazici, 3) = "BSP" Then
             ' SerialPort takes the plain port name, e.g. "COM1".
-            Dim portphy As String = yazici
             Dim templine As String = ""
             Dim myPort As System.IO.Ports.SerialPort
             Try
-                myPort = New System.IO.Ports.SerialPort(portphy)
+                myPort = New System.IO.Ports.SerialPort(yazici)
                 myPort.WriteTimeout = 500
                 myPort.ReadTimeout = 500
                 Dim sr As StreamReader
