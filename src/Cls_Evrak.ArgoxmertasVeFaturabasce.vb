@@ -64,13 +64,13 @@ Partial Public Class Cls_Evrak
         "( STOK_HAREKETLERI.sth_evrakno_seri = @seri) AND ( STOK_HAREKETLERI.sth_evrakno_sira = @sira) ORDER BY sira"
 
 
-        Dim cariaraba As String = "SELECT cari_kod, cari_unvan1, cari_unvan2, cari_EMail, cari_vdaire_adi, cari_vdaire_no FROM CARI_HESAPLAR where cari_kod=@carikod"
-        Dim cmdeaar As New SqlCeCommand(evraksql, Cls_Mikro.baglantice)
-        cmdeaar.Parameters.AddWithValue("@seri", Convert.ToString(seri))
-        cmdeaar.Parameters.AddWithValue("@sira", CInt(sira))
-        Dim evrak As SqlCeDataReader = cmdeaar.ExecuteReader
+        Dim carisql As String = "SELECT cari_kod, cari_unvan1, cari_unvan2, cari_EMail, cari_vdaire_adi, cari_vdaire_no FROM CARI_HESAPLAR where cari_kod=@carikod"
+        Dim cmdevrak As New SqlCeCommand(evraksql, Cls_Mikro.baglantice)
+        cmdevrak.Parameters.AddWithValue("@seri", Convert.ToString(seri))
+        cmdevrak.Parameters.AddWithValue("@sira", CInt(sira))
+        Dim evrak As SqlCeDataReader = cmdevrak.ExecuteReader
 
-        Dim cmdcari As New SqlCeCommand(cariaraba, Cls_Mikro.baglantice)
+        Dim cmdcari As New SqlCeCommand(carisql, Cls_Mikro.baglantice)
         cmdcari.Parameters.AddWithValue("@carikod", Convert.ToString(carikod))
         Dim cari As SqlCeDataReader = cmdcari.ExecuteReader
         yazilacakdosya = Cls_Mikro.path & "\fatura.txt"

@@ -15,7 +15,7 @@ Partial Public Class Cls_Evrak
     ''' rows the outer join left without a customer are dropped.
     ''' </summary>
     Public Shared Sub bilgifisiyaz(ByVal seri, ByVal sira)
-        Dim tutar_cari As String = ""
+        Dim cari_isim As String = ""
         ' Movements equal in every grouped column collapse into one line, because quantity is
         ' grouped, not summed. Lines print by descending sth_satirno, and Fiyat includes
         ' sth_vergi.
@@ -54,7 +54,7 @@ Partial Public Class Cls_Evrak
 
                 ' Each row overwrites this, so the customer of the last row read, the lowest
                 ' sth_satirno, is printed.
-                tutar_cari = Trim(dr("unvan1")) & " " & Trim(dr("unvan2"))
+                cari_isim = Trim(dr("unvan1")) & " " & Trim(dr("unvan2"))
                 ' The empty loop only sets the padding: its counter ends at end+1, or at 0 when
                 ' the end is negative, giving max(0, 40 - name length - Len(Miktar)).
                 For isimm_bosluk = 0 To 39 - Len(Mid(dr("isim") & "", 1, 30)) - Len(dr("Miktar"))
@@ -78,11 +78,11 @@ Partial Public Class Cls_Evrak
             sw.WriteLine("GENEL TOPLAM :                          " & Format(evrakfiyatpc(), "0.00"))
             ' Names over 30 characters continue on a second line, and characters past 60 are not
             ' printed.
-            If Len(tutar_cari) > 30 Then  'cari satırı sığmı sığmaı kontrolü yapılıyor
-                sw.WriteLine("CARİ İSİM : " & Mid(tutar_cari, 1, 30))
-                sw.WriteLine(Mid(tutar_cari, 31, 30))
+            If Len(cari_isim) > 30 Then  'cari satırı sığmı sığmaı kontrolü yapılıyor
+                sw.WriteLine("CARİ İSİM : " & Mid(cari_isim, 1, 30))
+                sw.WriteLine(Mid(cari_isim, 31, 30))
             Else
-                sw.WriteLine("CARİ İSİM : " & tutar_cari)
+                sw.WriteLine("CARİ İSİM : " & cari_isim)
             End If
         End If
 
@@ -249,8 +249,8 @@ Partial Public Class Cls_Evrak
     ''' heads it for delivery to customers; any other value heads it as a return to depot.
     ''' </summary>
     Public Shared Sub depodurumguven(ByVal tip)
-        ' Any runtime error jumps to L1, which shows the message and skips printing.
-        On Error GoTo L1
+        ' Any runtime error jumps to hata, which shows the message and skips printing.
+        On Error GoTo hata
         Dim yol As String
         Dim birim As String
         Dim kod As String
@@ -360,7 +360,7 @@ sonstok:
 
         GC.Collect()
         Exit Sub
-L1:
+hata:
         mesajhata(Err.Description)
         If aStreamWriter1 IsNot Nothing Then aStreamWriter1.Close()
         If dr IsNot Nothing Then dr.Close()

@@ -70,11 +70,11 @@ Partial Public Class Cls_Evrak
                 Dim senddata As String
                 senddata = SR.ReadToEnd()
                 SR.Close()
-                Dim Clien As New Net.Sockets.TcpClient()
+                Dim Client As New Net.Sockets.TcpClient()
                 Dim NetS As Net.Sockets.NetworkStream
                 ' 9100 is the usual raw printing port. The whole job goes out in one write with no
                 ' reply read.
-                Clien.Connect(yazici, 9100)
+                Client.Connect(yazici, 9100)
                 ' Only these six uppercase Turkish letters are replaced here.
                 senddata = Replace(senddata, "İ", "I")
                 senddata = Replace(senddata, "Ğ", "G")
@@ -82,12 +82,12 @@ Partial Public Class Cls_Evrak
                 senddata = Replace(senddata, "Ş", "S")
                 senddata = Replace(senddata, "Ç", "C")
                 senddata = Replace(senddata, "Ö", "O")
-                NetS = Clien.GetStream
+                NetS = Client.GetStream
                 Dim x As Byte() = System.Text.Encoding.Default.GetBytes(senddata)
                 NetS.Write(x, 0, x.Length)
                 NetS.Flush()
                 NetS.Close()
-                Clien.Close()
+                Client.Close()
             Catch ex As Exception
                 Cls_Mikro.mesajhata(yazici & vbCr & ex.Message & vbCr & Err.Description)
             End Try

@@ -40,7 +40,7 @@ Partial Public Class Cls_Evrak
             ' FileMode.Open throws if the template file is not there.
             Dim Dosya As New FileStream(path & "\" & etiket & ".prn", FileMode.Open, FileAccess.Read)
             Dim DosyaYaz As FileStream
-            Dim dosyaoku As New StreamReader(Dosya, System.Text.ASCIIEncoding.Default)
+            Dim dosyaoku As New StreamReader(Dosya, System.Text.Encoding.Default)
             dsyn = dosyaoku.ReadToEnd
             dosyaoku.Close()
             etiketstokadi = stokadi
@@ -148,7 +148,7 @@ Partial Public Class Cls_Evrak
 
             ' etikt.txt is recreated on every call.
             DosyaYaz = New FileStream(path & "\etikt.txt", FileMode.Create)
-            DosyaYazici = New StreamWriter(DosyaYaz, System.Text.ASCIIEncoding.Default)
+            DosyaYazici = New StreamWriter(DosyaYaz, System.Text.Encoding.Default)
 
             DosyaYazici.WriteLine(dsyn)
             DosyaYazici.Flush()
