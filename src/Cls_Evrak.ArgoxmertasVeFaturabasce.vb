@@ -36,12 +36,12 @@ Partial Public Class Cls_Evrak
                 sw.WriteLine(Chr(2) & "L")
                 sw.WriteLine("D11")
                 sw.WriteLine("H13")
-                sw.WriteLine("151100000800010" & Chr(34) & "@STOKADI1@" & Chr(34))
-                sw.WriteLine("1F6204000200035" & Chr(34) & "@BARKOD@" & Chr(34))
+                sw.WriteLine("151100000800010" & ControlChars.Quote & "@STOKADI1@" & ControlChars.Quote)
+                sw.WriteLine("1F6204000200035" & ControlChars.Quote & "@BARKOD@" & ControlChars.Quote)
 
-                sw.WriteLine("161200000100040" & Chr(34) & "@FIYAT@ TL." & Chr(34))
-                sw.WriteLine("111200000000200" & Chr(34) & "K.D.V. DAHILDIR." & Chr(34))
-                sw.WriteLine("111200000000015" & Chr(34) & "@SIRKETADI@" & Chr(34))
+                sw.WriteLine("161200000100040" & ControlChars.Quote & "@FIYAT@ TL." & ControlChars.Quote)
+                sw.WriteLine("111200000000200" & ControlChars.Quote & "K.D.V. DAHILDIR." & ControlChars.Quote)
+                sw.WriteLine("111200000000015" & ControlChars.Quote & "@SIRKETADI@" & ControlChars.Quote)
                 sw.WriteLine("E")
                 sw.Close()
                 sw = Nothing

@@ -129,7 +129,7 @@ Partial Public Class Cls_Evrak
             YaziciyaGonder(param_evrakyazici1, path & "\fis.prn")
 
         Catch ex As Exception
-            mesajhata("Evrak Yazıcıya Gönderilemedi." & ChrW(13) & ex.Message & ChrW(13) & Err.Description)
+            mesajhata("Evrak Yazıcıya Gönderilemedi." & vbCr & ex.Message & vbCr & Err.Description)
         End Try
 
         GC.Collect()
@@ -238,7 +238,7 @@ Partial Public Class Cls_Evrak
             YaziciyaGonder(param_evrakyazici1, path & "\fis.prn")
 
         Catch ex As Exception
-            mesajhata("Evrak Yazıcıya Gönderilemedi." & ChrW(13) & ex.Message & ChrW(13) & Err.Description)
+            mesajhata("Evrak Yazıcıya Gönderilemedi." & vbCr & ex.Message & vbCr & Err.Description)
         End Try
 
         GC.Collect()

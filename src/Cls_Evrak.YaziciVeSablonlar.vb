@@ -412,13 +412,13 @@ Partial Public Class Cls_Evrak
                 SW.WriteLine("" & Chr(2) & "L")
                 SW.WriteLine("D11")
                 SW.WriteLine("H13")
-                SW.WriteLine("151100000800010" & Chr(34) & "@STOKADI1@" & Chr(34))
+                SW.WriteLine("151100000800010" & ControlChars.Quote & "@STOKADI1@" & ControlChars.Quote)
                 ' The barcode type is fixed here and does not depend on the length of the stock
                 ' code.
-                SW.WriteLine("1F6204000200035" & Chr(34) & "@BARKOD@" & Chr(34))
-                SW.WriteLine("161200000100040" & Chr(34) & "@FIYAT@ TL.""")
-                SW.WriteLine("111200000000200" & Chr(34) & "K.D.V. DAHILDIR." & Chr(34))
-                SW.WriteLine("111200000000015" & Chr(34) & "@SIRKETADI@" & Chr(34))
+                SW.WriteLine("1F6204000200035" & ControlChars.Quote & "@BARKOD@" & ControlChars.Quote)
+                SW.WriteLine("161200000100040" & ControlChars.Quote & "@FIYAT@ TL.""")
+                SW.WriteLine("111200000000200" & ControlChars.Quote & "K.D.V. DAHILDIR." & ControlChars.Quote)
+                SW.WriteLine("111200000000015" & ControlChars.Quote & "@SIRKETADI@" & ControlChars.Quote)
                 SW.WriteLine("E")
                 SW.Close()
                 SW = Nothing
