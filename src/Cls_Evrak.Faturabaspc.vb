@@ -10,9 +10,9 @@ Partial Public Class Cls_Evrak
 
         On Error GoTo hata
 
-        Dim strdosyasatiroku As String
+        Dim yazilacakdosya As String
         Dim dosya As System.IO.StreamWriter
-        Dim _faturaGT, _FaturaAT, _faturakdv10, _faturakdv1, _faturakdv20, _faturakdv2 As Double
+        Dim _faturaGT, _FaturaAT, _faturakdv10, _faturakdv0, _faturakdv20, _faturakdv1 As Double
         Dim satirsayisi, faturakdv As Integer
         Dim SQLstring1 As String
         Dim sqlstring2 As String
@@ -47,16 +47,16 @@ Partial Public Class Cls_Evrak
         Dim SQLkomut1 As New SqlCommand(sqlstring2, Cls_Mikro.baglanti)
         SQLkomut1.Parameters.AddWithValue("@carikod", System.Convert.ToString(carikod))
         Dim okuyucu1 As SqlDataReader = SQLkomut1.ExecuteReader
-        strdosyasatiroku = Cls_Mikro.path & "\fatura.txt"
+        yazilacakdosya = Cls_Mikro.path & "\fatura.txt"
         satirsayisi = 0
 
         _FaturaAT = 0
+        _faturakdv0 = 0
         _faturakdv1 = 0
-        _faturakdv2 = 0
         _faturakdv10 = 0
         _faturakdv20 = 0
         _faturaGT = 0
-        dosya = New System.IO.StreamWriter(strdosyasatiroku)
+        dosya = New System.IO.StreamWriter(yazilacakdosya)
         If okuyucu1.RecordsAffected = 0 Then GoTo cariyok
         Do While okuyucu1.Read
             dosya.WriteLine("                                                " & _
@@ -145,22 +145,22 @@ cariyok:
             satirsayisi = satirsayisi + 1
             _FaturaAT = _FaturaAT + okuyucu("tutar")
 
-            ' Pointers 0 and 1 both add to _faturakdv1 and print rate 0. Pointer 2 prints 1, 3
+            ' Pointers 0 and 1 both add to _faturakdv0 and print rate 0. Pointer 2 prints 1, 3
             ' prints 10 and 4 prints 20. Any other pointer adds its tax to no total and keeps the
             ' rate printed on the previous line.
             If okuyucu("vergipntr") = 0 Then
 
-                _faturakdv1 = _faturakdv1 + okuyucu("vergi")
+                _faturakdv0 = _faturakdv0 + okuyucu("vergi")
                 faturakdv = 0
 
             ElseIf okuyucu("vergipntr") = 1 Then
 
-                _faturakdv1 = _faturakdv1 + okuyucu("vergi")
+                _faturakdv0 = _faturakdv0 + okuyucu("vergi")
                 faturakdv = 0
 
             ElseIf okuyucu("vergipntr") = 2 Then
 
-                _faturakdv2 = _faturakdv2 + okuyucu("vergi")
+                _faturakdv1 = _faturakdv1 + okuyucu("vergi")
                 faturakdv = 1
             ElseIf okuyucu("vergipntr") = 3 Then
 
@@ -182,13 +182,13 @@ cariyok:
 
         Loop
 
-        ' A subtotal of 100.00 with 10.00 and 20.00 VAT gives 130.00. The _faturakdv1 total is
+        ' A subtotal of 100.00 with 10.00 and 20.00 VAT gives 130.00. The _faturakdv0 total is
         ' included here although no line prints it.
-        _faturaGT = _FaturaAT + _faturakdv1 + _faturakdv2 + _faturakdv10 + _faturakdv20
+        _faturaGT = _FaturaAT + _faturakdv0 + _faturakdv1 + _faturakdv10 + _faturakdv20
         dosya.WriteLine("")
         dosya.WriteLine("")
         dosya.WriteLine("                                      ARA TOPLAM    :" + Format(_FaturaAT, ("0.00")))
-        dosya.WriteLine("                                      KDV  %1       :" + Format(_faturakdv2, ("0.00")))
+        dosya.WriteLine("                                      KDV  %1       :" + Format(_faturakdv1, ("0.00")))
         dosya.WriteLine("                                      KDV  %10      :" + Format(_faturakdv10, ("0.00")))
         dosya.WriteLine("                                      KDV  %20      :" + Format(_faturakdv20, ("0.00")))
         dosya.WriteLine("                                      GENEL TOPLAM  :" + Format(_faturaGT, ("0.00")))
@@ -227,7 +227,7 @@ yazi:
         ' Closing flushes the file before it is handed to the printer.
         dosya.Close()
 
-        YaziciyaGonder(Cls_Mikro.param_evrakyazici1, strdosyasatiroku)
+        YaziciyaGonder(Cls_Mikro.param_evrakyazici1, yazilacakdosya)
 
         Cls_Mikro.mesajbilgi("Evrak Basım İşlemi Tamamlandı.")
         GC.Collect()
