@@ -320,8 +320,6 @@ Partial Public Class Cls_Evrak
         ' A remaining zero digit becomes a space, so 250 yields " IKI YUZ ELLI  " with trailing
         ' blanks.
         sf = Replace(sf, " SIFIR", " ")
-        sf = Replace(sf, " ", " ")
-        sf = Replace(sf, " ", " ")
 
         GC.Collect()
         Return (sf)
