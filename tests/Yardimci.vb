@@ -1,6 +1,6 @@
 ' Test helpers: a folder and local database per test, the stand-ins, and the modal dialogs.
 Public Module Yardimci
-    Public ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly Bin As String = IO.Path.GetDirectoryName(GetType(Yardimci).Assembly.Location)
     Public SunucuDb As String
     Public SunucuKlasoru As String
     ' What the vendor server stand-in printed: one line per request.
@@ -45,7 +45,7 @@ Public Module Yardimci
             SunucuDb = IO.Path.Combine(SunucuKlasoru, "sunucu.db")
             Baslat("SqlSunucu.exe", "14331 " & SunucuDb)
             Baslat("MitatecSunucu.exe", "11761 " & SunucuKlasoru)
-            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() sunucular.ForEach(Sub(p) p.Kill())
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() sunucular.ForEach(Sub(p) p.Kill())
             Threading.Thread.Sleep(1500)
         End If
         Calistir(SunucuDb, "DELETE FROM STOKLAR; DELETE FROM STOK_HAREKETLERI; DELETE FROM CARI_HESAPLAR; DELETE FROM CARI_HESAP_HAREKETLERI; DELETE FROM STOK_FIYAT_DEGISIKLIKLERI;")
