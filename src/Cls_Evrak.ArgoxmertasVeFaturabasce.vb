@@ -7,9 +7,9 @@ Partial Public Class Cls_Evrak
         Dim satir As String
         If etiket = "URUN" Then
             If File.Exists(Cls_Mikro.path + "\urun.prn") Then
-                Dim sw As New StreamReader(Cls_Mikro.path + "\urun.prn")
-                satir = sw.ReadLine()
-                sw.Close()
+                Dim sr As New StreamReader(Cls_Mikro.path + "\urun.prn")
+                satir = sr.ReadLine()
+                sr.Close()
             Else
                 Dim donguadet As Integer
 
@@ -26,9 +26,9 @@ Partial Public Class Cls_Evrak
             End If
         ElseIf etiket = "RAF" Then
             If File.Exists(Cls_Mikro.path + "\raf.prn") Then
-                Dim sw As New StreamReader(Cls_Mikro.path + "\raf.prn")
-                satir = sw.ReadLine()
-                sw.Close()
+                Dim sr As New StreamReader(Cls_Mikro.path + "\raf.prn")
+                satir = sr.ReadLine()
+                sr.Close()
 
             Else
                 Dim sw As New StreamWriter(Cls_Mikro.path + "\raf.prn")
